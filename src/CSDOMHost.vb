@@ -1,0 +1,96 @@
+Imports CefSharp
+Imports CefSharp.WinForms
+
+''' <summary>
+''' Joins a DOMBase to its pages. It puts the page script (Resources/DOM.js) into every frame as the
+''' frame starts loading, keeps the frame tree, raises the loading events, and is the object the page
+''' script calls.
+''' </summary>
+Public Class CSDOMHost
+
+    Friend Structure Listeners
+        Dim Up, Down, Click, DblClick, Input, Change As Boolean
+    End Structure
+
+    ''' <summary>
+    ''' The listeners the next page gets. A field, so a With block can assign its members.
+    ''' </summary>
+    Friend ListenerArgs As Listeners
+
+    Private Shared ReadOnly Script As String = New IO.StreamReader(GetType(CSDOMHost).Assembly.GetManifestResourceStream("DOM.js")).ReadToEnd
+    Private ReadOnly Base As DOMBase
+    Private WithEvents Browser As ChromiumWebBrowser
+    ' Set when the main frame has finished loading before its page script connected.
+    Private CompletePending As Boolean
+
+    Friend Sub New(Base As DOMBase)
+        Me.Base = Base
+        Browser = Base.Browser
+        Browser.JavascriptObjectRepository.Register("DOMHost", Me, True)
+    End Sub
+
+    Private _IsDOMConnected As Boolean
+    Friend ReadOnly Property IsDOMConnected As Boolean
+        Get
+            Return _IsDOMConnected
+        End Get
+    End Property
+
+    Friend ReadOnly Property ProcessId As Integer
+
+    Friend Sub ApplyLayout()
+    End Sub
+
+    Friend Sub DeferLayout()
+    End Sub
+
+    Private Function ParentId(Frame As IFrame) As Long
+        Return If(Frame.IsMain, 0, Frame.Parent.Identifier)
+    End Function
+
+    Private Sub Browser_FrameLoadStart(Sender As Object, e As FrameLoadStartEventArgs) Handles Browser.FrameLoadStart
+        e.Frame.ExecuteJavaScriptAsync($"{Script}({New Web.Script.Serialization.JavaScriptSerializer().Serialize(ListenerArgs)})")
+        Base.AddFrame(e.Frame.Identifier, ParentId(e.Frame))
+        If e.Frame.IsMain Then
+            _IsDOMConnected = False : CompletePending = False
+            Base.RaiseDocumentLoadingOnMain(e.Frame.Identifier, New WindowLoadingArgs)
+        Else
+            Base.RaiseFrameLoadingOnMain(e.Frame.Identifier, ParentId(e.Frame), New WindowLoadingArgs)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' DocumentComplete waits for the page script to connect, so script can run in its handlers. A
+    ''' view without script completes at once.
+    ''' </summary>
+    Private Sub Browser_FrameLoadEnd(Sender As Object, e As FrameLoadEndEventArgs) Handles Browser.FrameLoadEnd
+        If Not e.Frame.IsMain Then
+            Base.RaiseFrameCompleteOnMain(e.Frame.Identifier, ParentId(e.Frame), New WindowLoadingArgs)
+        ElseIf IsDOMConnected Or Not Base.ScriptEnabled Then
+            Base.RaiseDocumentCompleteOnMain(New WindowLoadingArgs)
+        Else
+            CompletePending = True
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Called by the page script once it is bound.
+    ''' </summary>
+    Public Sub Connect(IsMain As Boolean)
+        If Not IsMain Then Return
+        _IsDOMConnected = True
+        If CompletePending Then
+            CompletePending = False
+            Base.RaiseDocumentCompleteOnMain(New WindowLoadingArgs)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Called by the page script with a page event. The host's answer goes back to the page.
+    ''' </summary>
+    Public Function PageEvent(EventName As String, Data As Object) As Object
+        Base.RaiseDOMEventOnMain(EventName, Data)
+        Return Data
+    End Function
+
+End Class
