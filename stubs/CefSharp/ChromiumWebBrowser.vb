@@ -154,7 +154,7 @@ End Namespace
 
 Namespace CefSharp.WinForms
 
-    Public Class ChromiumWebBrowser : Inherits Control : Implements IWebBrowser, IBrowser, IBrowserHost
+    Partial Public Class ChromiumWebBrowser : Inherits Control : Implements IWebBrowser, IBrowser, IBrowserHost
 
         Public Event AddressChanged As EventHandler(Of AddressChangedEventArgs)
         Public Event ConsoleMessage As EventHandler(Of ConsoleMessageEventArgs)
@@ -480,8 +480,12 @@ Namespace CefSharp.WinForms
                 End Sub)
         End Sub
 
+        ' Every event of this page's session, for the parts in other files.
+        Friend Event CdpEvent(Method As String, P As Dictionary(Of String, Object))
+
         Private Sub OnEvent(Method As String, P As Dictionary(Of String, Object))
             Dim f As Frame = Nothing
+            RaiseEvent CdpEvent(Method, P)
             Select Case Method
                 Case "Page.frameAttached"
                     GetFrame(P("frameId"), P("parentFrameId"))
