@@ -38,10 +38,18 @@ Public Class CSDOMHost
 
     Friend ReadOnly Property ProcessId As Integer
 
+    ' Proxies whose page listeners report here, by key.
+    Friend ReadOnly Handlers As New Concurrent.ConcurrentDictionary(Of Integer, CSHTMLElement)
+
     Friend Sub ApplyLayout()
+        Base.ExecuteAsync("document.documentElement.style.visibility=''")
     End Sub
 
+    ''' <summary>
+    ''' Hides the page until ApplyLayout, so a host's changes show at once.
+    ''' </summary>
     Friend Sub DeferLayout()
+        Base.ExecuteAsync("document.documentElement.style.visibility='hidden'")
     End Sub
 
     Private Function ParentId(Frame As IFrame) As Long
@@ -92,5 +100,13 @@ Public Class CSDOMHost
         Base.RaiseDOMEventOnMain(EventName, Data)
         Return Data
     End Function
+
+    ''' <summary>
+    ''' Called by a page listener that a proxy added; the event is kept in DOM.Ref under RefName.
+    ''' </summary>
+    Public Sub ListenerEvent(Key As Integer, Type As String, RefName As String)
+        Dim Proxy As CSHTMLElement = Nothing
+        If Handlers.TryGetValue(Key, Proxy) And Locals.IsAvailable(Base) Then Base.BeginInvoke(Sub() Proxy.Fire(Type, RefName))
+    End Sub
 
 End Class

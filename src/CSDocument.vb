@@ -1,34 +1,29 @@
 ''' <summary>
-''' A frame's document.
+''' A frame's document: an element whose $0 is the document itself.
 ''' </summary>
-Public Class CSDocument
+Public Class CSDocument : Inherits CSHTMLElement
 
-    Public Event DOMEventAsync(Type As String, e As CSEvent)
+    Friend Sub New(Window As CSWindow)
+        MyBase.New(Window, -1)
+    End Sub
 
     Public Class CSLocation
+        Friend Document As CSDocument
         Public Sub replace(Url As String)
-            Throw New NotImplementedException
+            Document.Evaluate($"location.replace({DOMBase.JsString(Url)})")
         End Sub
     End Class
 
     Public ReadOnly Property location As CSLocation
         Get
-            Throw New NotImplementedException
+            Return New CSLocation With {.Document = Me}
         End Get
     End Property
 
     Public ReadOnly Property activeElement As CSHTMLElement
         Get
-            Throw New NotImplementedException
+            Return Window.Element("document.activeElement")
         End Get
     End Property
-
-    Public Sub AddEventHandler(Type As String)
-        Throw New NotImplementedException
-    End Sub
-
-    Public Sub RemoveEventHandler(Type As String)
-        Throw New NotImplementedException
-    End Sub
 
 End Class

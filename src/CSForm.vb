@@ -3,8 +3,12 @@
 ''' </summary>
 Public Class CSForm : Inherits CSHTMLElement
 
+    Friend Sub New(Window As CSWindow, Id As Long)
+        MyBase.New(Window, Id)
+    End Sub
+
     Public Sub submit()
-        Throw New NotImplementedException
+        Evaluate("$0.submit()")
     End Sub
 
 End Class

@@ -20,8 +20,31 @@ Public Class CSWindow
 
     Public ReadOnly Property document As CSDocument
         Get
-            Throw New NotImplementedException
+            Return New CSDocument(Me)
         End Get
     End Property
+
+    ''' <summary>
+    ''' The script's value in this frame, or Nothing when the frame is gone or the script fails.
+    ''' </summary>
+    Friend Function Eval(Script As String) As Object
+        Dim f = Base.Browser.GetBrowser.GetFrame(FrameId)
+        If f Is Nothing Then Return Nothing
+        Return Utilities.Await(f.EvaluateScriptAsync(Script), 5000)?.Result
+    End Function
+
+    ''' <summary>
+    ''' A proxy for the element a script gives through DOM.ref: a CSInput for inputs, a CSForm for
+    ''' forms. Nothing for no element.
+    ''' </summary>
+    Friend Function Element(Script As String) As CSHTMLElement
+        Dim r = CStr(Eval($"DOM.ref({Script})")).Split(","c)
+        If r.Length < 2 Then Return Nothing
+        Select Case r(1)
+            Case "INPUT", "TEXTAREA" : Return New CSInput(New CSHTMLElement(Me, r(0)))
+            Case "FORM" : Return New CSForm(Me, r(0))
+            Case Else : Return New CSHTMLElement(Me, r(0))
+        End Select
+    End Function
 
 End Class

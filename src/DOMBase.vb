@@ -570,7 +570,7 @@ Public Class DOMBase : Inherits Control
     ''' JSON serialization gives a double-quoted, escaped JavaScript string literal. Nothing becomes
     ''' "".
     ''' </summary>
-    Private Function JsString(Value As String) As String
+    Friend Shared Function JsString(Value As String) As String
 
         Return New JavaScriptSerializer().Serialize(If(Value, ""))
 

@@ -808,9 +808,9 @@ Partial Public Class DOMView
 
         RaiseEvent DOMMouseEvent(Me, Evt)
 
-        ' The event is dispatched again in the page for every event that is not an _after event,
-        ' and for any _after event a handler cancelled.
-        If Not Evt.After Or Evt.Cancel Then
+        ' The held event is dispatched again in the page unless a handler cancelled it. An _after
+        ' event has already reached the page.
+        If Not Evt.After And Not Evt.Cancel Then
             Browser.ExecuteScriptAsync(
                 $"ev=new MouseEvent('{Type}',DOM.Ref.mouse_event);DOM.Ref.mouse_event.target.dispatchEvent(ev)")
         End If

@@ -37,7 +37,11 @@ Public Module TestHost
                                 Dim c = Server.GetContext()
                                 Dim Path = c.Request.Url.AbsolutePath, Page As String = Nothing
                                 Requests.Enqueue($"{c.Request.HttpMethod} {c.Request.Url.PathAndQuery}")
-                                If Not Pages.TryGetValue(Path, Page) Then c.Response.StatusCode = 404 : Page = "<title>Missing</title>Not found"
+                                If Path = "/echo" Then
+                                    Page = $"{c.Request.HttpMethod} {c.Request.Headers("X-Test")} {New IO.StreamReader(c.Request.InputStream).ReadToEnd}"
+                                ElseIf Not Pages.TryGetValue(Path, Page) Then
+                                    c.Response.StatusCode = 404 : Page = "<title>Missing</title>Not found"
+                                End If
                                 Dim b = Text.Encoding.UTF8.GetBytes(Page)
                                 c.Response.ContentType = If(Path.EndsWith(".png"), "image/png", "text/html; charset=utf-8")
                                 c.Response.OutputStream.Write(b, 0, b.Length)

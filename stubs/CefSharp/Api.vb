@@ -111,6 +111,7 @@ Namespace CefSharp
 
     Public Interface IBrowser
         ReadOnly Property IsLoading As Boolean
+        Function GetFrame(identifier As Long) As IFrame
     End Interface
 
     Public Interface IRequestContext

@@ -286,6 +286,10 @@ Namespace CefSharp.WinForms
             Return Nothing
         End Function
 
+        Private Function FrameById(identifier As Long) As IFrame Implements IBrowser.GetFrame
+            Return Frames.Values.FirstOrDefault(Function(f) f.Identifier = identifier)
+        End Function
+
         Public Function GetBrowser() As IBrowser
             Return Me
         End Function
