@@ -127,6 +127,10 @@ Public Class DOMBase : Inherits Control
         Console.WriteLine("Browser_Disposed")
     End Sub
 
+    Private Sub Browser_FrameLoadEnd(Sender As Object, e As FrameLoadEndEventArgs) Handles Browser.FrameLoadEnd
+        If e.Frame.IsMain And (e.HttpStatusCode = 0 Or e.HttpStatusCode >= 400) Then ShowErrorPage(e)
+    End Sub
+
     Private Sub Browser_IsBrowserInitializedChanged(Sender As Object, e As EventArgs) Handles Browser.IsBrowserInitializedChanged
         ' This handles a ShowDevTools call made before initialization.
         If DeferDevTools Then ShowDevToolsOnMain()
