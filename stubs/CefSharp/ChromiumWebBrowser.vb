@@ -362,14 +362,6 @@ Namespace CefSharp.WinForms
             Throw New NotImplementedException
         End Sub
 
-        Public Sub Find(searchText As String, forward As Boolean, matchCase As Boolean, findNext As Boolean)
-            Throw New NotImplementedException
-        End Sub
-
-        Public Sub StopFinding(clearSelection As Boolean)
-            Throw New NotImplementedException
-        End Sub
-
         Public Function GetZoomLevelAsync() As Task(Of Double)
             Throw New NotImplementedException
         End Function
@@ -424,7 +416,7 @@ Namespace CefSharp.WinForms
 
         Private Function GetVisibleNavigationEntry() As NavigationEntry Implements IBrowserHost.GetVisibleNavigationEntry
             Return New NavigationEntry With {.Url = Address, .DisplayUrl = Address, .Title = Title, .IsCurrent = True,
-                .SslStatus = New SslStatus(Secure, CertStatus.None, SslContentStatus.NormalContent, Nothing)}
+                .SslStatus = PageSsl}
         End Function
 
         Private ReadOnly Property IsAudioMuted As Boolean Implements IBrowserHost.IsAudioMuted

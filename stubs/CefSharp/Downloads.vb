@@ -1,0 +1,75 @@
+' Stand-in for CEF's downloads: chromium saves into a folder of its own under a guid name
+' (Browser.setDownloadBehavior allowAndName); the DownloadHandler names the file, follows the
+' progress and may cancel (Browser.cancelDownload); the finished file is moved to its path.
+Imports System.IO
+
+Namespace CefSharp.WinForms
+
+    Partial Public Class ChromiumWebBrowser
+
+        Private Shared DownloadDir As String
+        Private ReadOnly Downloads As New Concurrent.ConcurrentDictionary(Of String, DownloadCallback)
+        Private ReadOnly Mimes As New Concurrent.ConcurrentDictionary(Of String, String)
+
+        Private Class DownloadCallback : Implements IBeforeDownloadCallback, IDownloadItemCallback
+            Friend Item As DownloadItem, Guid As String
+            Public Sub [Continue](downloadPath As String, showDialog As Boolean) Implements IBeforeDownloadCallback.Continue
+                Item.FullPath = downloadPath
+            End Sub
+            Public Sub Cancel() Implements IDownloadItemCallback.Cancel
+                Cdp.Instance.Send("Browser.cancelDownload", New With {.guid = Guid})
+            End Sub
+        End Class
+
+        Private Sub StartDownloads(s As Object, e As EventArgs) Handles Me.IsBrowserInitializedChanged
+            If DownloadDir Is Nothing Then
+                DownloadDir = Path.Combine(Cdp.Instance.ProfileDir, "Downloads")
+                Cdp.Instance.Call_("Browser.setDownloadBehavior", New With {.behavior = "allowAndName", .downloadPath = DownloadDir, .eventsEnabled = True})
+            End If
+            AddHandler Cdp.Instance.BrowserEvent, AddressOf OnDownload
+        End Sub
+
+        Private Sub EndDownloads(s As Object, e As EventArgs) Handles Me.Disposed
+            If SessionId IsNot Nothing Then RemoveHandler Cdp.Instance.BrowserEvent, AddressOf OnDownload
+        End Sub
+
+        ' No download event has the MIME type: it comes from the response of that request.
+        Private Sub OnResponse(Method As String, P As Dictionary(Of String, Object)) Handles Me.CdpEvent
+            If Method = "Network.responseReceived" AndAlso P("type") <> "Image" Then Mimes(P("response")("url")) = P("response")("mimeType")
+        End Sub
+
+        Private Sub OnDownload(Method As String, P As Dictionary(Of String, Object))
+            Dim d As DownloadCallback = Nothing, h = DownloadHandler, m As String = Nothing
+            If Method = "Browser.downloadWillBegin" AndAlso Frames.ContainsKey(P("frameId")) Then
+                Mimes.TryRemove(P("url"), m)
+                d = New DownloadCallback With {.Guid = P("guid"), .Item = New DownloadItem With {.Url = P("url"), .SuggestedFileName = P("suggestedFilename"), .MimeType = If(m, ""), .IsInProgress = True}}
+                If h Is Nothing OrElse Not h.CanDownload(Me, Me, d.Item.Url, "GET") Then d.Cancel() : Return
+                Downloads(d.Guid) = d
+                h.OnBeforeDownload(Me, Me, d.Item, d)
+            ElseIf Method = "Browser.downloadProgress" AndAlso Downloads.TryGetValue(P("guid"), d) Then
+                Dim i = d.Item, State As String = P("state")
+                i.TotalBytes = P("totalBytes") : i.ReceivedBytes = P("receivedBytes")
+                If State <> "inProgress" Then
+                    Downloads.TryRemove(d.Guid, Nothing)
+                    i.IsInProgress = False
+                    Dim Temp = Path.Combine(DownloadDir, d.Guid)
+                    Try
+                        If State = "completed" And i.FullPath > "" Then
+                            If File.Exists(i.FullPath) Then File.Delete(i.FullPath)
+                            File.Move(Temp, i.FullPath)
+                            i.IsComplete = True
+                        Else
+                            i.IsCancelled = True
+                            File.Delete(Temp)
+                        End If
+                    Catch
+                        i.IsCancelled = True
+                    End Try
+                End If
+                h?.OnDownloadUpdated(Me, Me, i, d)
+            End If
+        End Sub
+
+    End Class
+
+End Namespace
