@@ -79,6 +79,32 @@ Public Class DOMTests
             End Sub)
     End Sub
 
+    <Fact> Sub CancelledClickDoesNotReachThePage()
+        Run(Sub()
+                Dim View = NewView(), Log As New List(Of String), Cancel As Boolean
+                AddHandler View.DOMMouseEvent, Sub(s, ByRef e)
+                                                   Log.Add($"{e.Type} {e.After} {e.MouseEvent.target.Evaluate("$0.id")}")
+                                                   e.Cancel = Cancel
+                                               End Sub
+                Load(View, Serve("/click", "<button id=b style='position:fixed;left:0;top:0;width:90px;height:40px' onclick='document.title=++n'>b</button><script>n=0</script>"))
+                Dim Browser = View.Controls.OfType(Of CefSharp.WinForms.ChromiumWebBrowser).Single
+                Dim Click = Sub()
+                                For Each m In {"OnMouseDown", "OnMouseUp"}
+                                    Browser.GetType.GetMethod(m, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Browser, {New MouseEventArgs(MouseButtons.Left, 1, 20, 20, 0)})
+                                Next
+                            End Sub
+                Click()
+                Assert.True(WaitFor(Function() Log.Contains("click True b")))
+                Assert.Equal("1", View.Evaluate("document.title"))
+                Cancel = True
+                Click()
+                Assert.True(WaitFor(Function() Log.Count = 3))
+                Threading.Thread.Sleep(300) : Application.DoEvents()
+                Assert.Equal("1", View.Evaluate("document.title"))
+                Assert.Equal({"click False b", "click True b", "click False b"}, Log)
+            End Sub)
+    End Sub
+
     <Fact> Sub ObjectsAndMessagesReachThePage()
         Run(Sub()
                 Dim View = NewView(), Changes As New List(Of String)
