@@ -36,7 +36,22 @@ Public Class CSDOMHost
         End Get
     End Property
 
+    ''' <summary>
+    ''' The page's render process: the renderer whose CPU time grows while the page is kept busy. 0 when
+    ''' it cannot be told.
+    ''' </summary>
     Friend ReadOnly Property ProcessId As Integer
+        Get
+            Dim Cpu = Function() Utilities.Await(Base.DevTools.SystemInfo.GetProcessInfoAsync, 5000)?.ProcessInfo.Where(Function(p) p.Type = "renderer").ToDictionary(Function(p) p.Id, Function(p) p.CpuTime)
+            Dim Before = Cpu()
+            If Before Is Nothing OrElse Not IsDOMConnected Then Return 0
+            Base.Evaluate("for(var t=Date.now();Date.now()-t<300;);")
+            Dim After = Cpu()
+            If After Is Nothing Then Return 0
+            Dim Busy = Before.Keys.Where(AddressOf After.ContainsKey).OrderBy(Function(k) Before(k) - After(k)).FirstOrDefault
+            Return If(Busy <> 0 AndAlso After(Busy) - Before(Busy) > 0.1, Busy, 0)
+        End Get
+    End Property
 
     ' Proxies whose page listeners report here, by key.
     Friend ReadOnly Handlers As New Concurrent.ConcurrentDictionary(Of Integer, CSHTMLElement)

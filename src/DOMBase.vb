@@ -433,7 +433,7 @@ Public Class DOMBase : Inherits Control
     Public ReadOnly Property IsInitialized As Boolean
         Get
             ' When Browser is Nothing, the Nothing result converts to False.
-            Return Browser?.IsBrowserInitialized
+            Return If(Browser?.IsBrowserInitialized, False)
         End Get
     End Property
 

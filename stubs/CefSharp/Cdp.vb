@@ -45,7 +45,7 @@ Namespace CefSharp
             File.WriteAllText(Path.Combine(ProfileDir, "Default", "Preferences"), "{""plugins"":{""always_open_pdf_externally"":true}}")
             Dim Exe = If(Environment.GetEnvironmentVariable("CHROMIUM_PATH"), "/usr/bin/chromium")
             Proc = Process.Start(New ProcessStartInfo(Exe, "--headless --no-sandbox --disable-gpu --remote-debugging-port=0 " &
-                $"--user-data-dir={ProfileDir} --no-first-run --disable-background-networking --disable-component-update --disable-sync about:blank") With {
+                $"--user-data-dir={ProfileDir} --no-first-run --disable-background-networking --disable-component-update --disable-sync --disable-features=BackForwardCache about:blank") With {
                 .UseShellExecute = False, .RedirectStandardError = True, .RedirectStandardOutput = True})
             AddHandler Proc.ErrorDataReceived, Sub(s, e)
                                                End Sub

@@ -23,9 +23,6 @@ Namespace CefSharp
         ''' <summary>Runs tasks on the event thread, which plays CEF's UI thread.</summary>
         Public Shared ReadOnly Property UIThreadTaskFactory As New TaskFactory(New EventThreadScheduler)
 
-        Public Shared Function GetGlobalCookieManager() As ICookieManager
-            Throw New NotImplementedException
-        End Function
     End Class
 
     Friend Class Frame : Implements IFrame
@@ -102,9 +99,6 @@ Namespace CefSharp
             Return v
         End Function
 
-        Public Function DownloadUrlAsync(url As String) As Task(Of Byte()) Implements IFrame.DownloadUrlAsync
-            Throw New NotImplementedException
-        End Function
     End Class
 
     Public Class JavascriptObjectRepository
@@ -354,54 +348,6 @@ Namespace CefSharp.WinForms
             Return New DevTools.DevToolsClient(Me)
         End Function
 
-        Public Function PrintToPdfAsync(path As String, Optional settings As PdfPrintSettings = Nothing) As Task(Of Boolean)
-            Throw New NotImplementedException
-        End Function
-
-        Public Sub Print()
-            Throw New NotImplementedException
-        End Sub
-
-        Public Function GetZoomLevelAsync() As Task(Of Double)
-            Throw New NotImplementedException
-        End Function
-
-        Public Sub SetZoomLevel(zoomLevel As Double)
-            Throw New NotImplementedException
-        End Sub
-
-        Public Sub Copy()
-            Throw New NotImplementedException
-        End Sub
-
-        Public Sub Cut()
-            Throw New NotImplementedException
-        End Sub
-
-        Public Sub Paste()
-            Throw New NotImplementedException
-        End Sub
-
-        Public Sub SelectAll()
-            Throw New NotImplementedException
-        End Sub
-
-        Public Sub ReplaceMisspelling(word As String)
-            Throw New NotImplementedException
-        End Sub
-
-        Public Sub AddWordToDictionary(word As String)
-            Throw New NotImplementedException
-        End Sub
-
-        Public Sub ShowDevToolsDocked(parentControl As Control)
-            Throw New NotImplementedException
-        End Sub
-
-        Private Sub CloseDevTools() Implements IBrowserHost.CloseDevTools
-            Throw New NotImplementedException
-        End Sub
-
         Private Function GetNavigationEntriesAsync(Optional currentOnly As Boolean = False) As Task(Of List(Of NavigationEntry)) Implements IBrowserHost.GetNavigationEntriesAsync
             Return Send("Page.getNavigationHistory").ContinueWith(
                 Function(t)
@@ -418,16 +364,6 @@ Namespace CefSharp.WinForms
             Return New NavigationEntry With {.Url = Address, .DisplayUrl = Address, .Title = Title, .IsCurrent = True,
                 .SslStatus = PageSsl}
         End Function
-
-        Private ReadOnly Property IsAudioMuted As Boolean Implements IBrowserHost.IsAudioMuted
-            Get
-                Throw New NotImplementedException
-            End Get
-        End Property
-
-        Private Sub SetAudioMuted(mute As Boolean) Implements IBrowserHost.SetAudioMuted
-            Throw New NotImplementedException
-        End Sub
 
         Private ReadOnly Property RequestContext As IRequestContext Implements IBrowserHost.RequestContext
             Get
