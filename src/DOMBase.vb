@@ -213,13 +213,13 @@ Public Class DOMBase : Inherits Control
 
     Public Function Evaluate(Method As String, ParamArray Args() As Object) As Object
 
-        Return Utilities.Await(EvaluateAsync(Method, Args), 5000).Result
+        Return Utilities.Await(EvaluateAsync(Method, Args), 5000)?.Result
 
     End Function
 
     Public Function Evaluate(Script As String) As Object
 
-        Return Utilities.Await(EvaluateAsync(Script), 5000).Result
+        Return Utilities.Await(EvaluateAsync(Script), 5000)?.Result
 
     End Function
 

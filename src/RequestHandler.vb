@@ -41,7 +41,11 @@ Friend Class RequestHandler
     End Function
 
     Private Function GetAuthCredentials(chromiumWebBrowser As IWebBrowser, browser As IBrowser, originUrl As String, isProxy As Boolean, host As String, port As Integer, realm As String, scheme As String, callback As IAuthCallback) As Boolean Implements IRequestHandler.GetAuthCredentials
-        Return False
+        Dim View = TryCast(Owner(chromiumWebBrowser), DOMView)
+        If Not IsAvailable(View) Then Return False
+        ' The view's AuthDlg answers later, on the UI thread.
+        View.BeginInvoke(Sub() View.ShowAuthDialog(host, callback))
+        Return True
     End Function
 
 End Class

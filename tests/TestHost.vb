@@ -39,6 +39,8 @@ Public Module TestHost
                                 Requests.Enqueue($"{c.Request.HttpMethod} {c.Request.Url.PathAndQuery}")
                                 If Path = "/echo" Then
                                     Page = $"{c.Request.HttpMethod} {c.Request.Headers("X-Test")} {New IO.StreamReader(c.Request.InputStream).ReadToEnd}"
+                                ElseIf Path = "/auth" And c.Request.Headers("Authorization") <> "Basic dXNlcjpwYXNz" Then
+                                    c.Response.StatusCode = 401 : c.Response.AddHeader("WWW-Authenticate", "Basic realm=""t""") : Page = "denied"
                                 ElseIf Not Pages.TryGetValue(Path, Page) Then
                                     c.Response.StatusCode = 404 : Page = "<title>Missing</title>Not found"
                                 End If

@@ -199,6 +199,13 @@ Namespace CefSharp
     End Interface
 
     Public Interface IContextMenuHandler
+        Sub OnBeforeContextMenu(chromiumWebBrowser As IWebBrowser, browser As IBrowser, frame As IFrame, parameters As IContextMenuParams, model As IMenuModel)
+    End Interface
+
+    Public Interface IContextMenuParams
+    End Interface
+
+    Public Interface IMenuModel
     End Interface
 
     Public Interface IKeyboardHandler

@@ -216,7 +216,7 @@ Namespace CefSharp.WinForms
 
         Private Sub CreateBrowser()
             Dim c = Cdp.Instance
-            TargetId = c.Call_("Target.createTarget", New With {.url = "about:blank"})("targetId")
+            TargetId = If(PopupTargetId, c.Call_("Target.createTarget", New With {.url = "about:blank"})("targetId"))
             SessionId = c.Call_("Target.attachToTarget", New With {.targetId = TargetId, .flatten = True})("sessionId")
             c.Sessions(SessionId) = AddressOf OnEvent
             Frames(TargetId) = New Frame(Me, TargetId, Nothing)
@@ -225,7 +225,7 @@ Namespace CefSharp.WinForms
             Next
             Call_("Runtime.addBinding", New With {.name = Binding.Name})
             Call_("Page.addScriptToEvaluateOnNewDocument", New With {.source = Binding.PageScript})
-            Call_("Fetch.enable", New With {.patterns = {New With {.urlPattern = "*"}}})
+            Call_("Fetch.enable", New With {.patterns = {New With {.urlPattern = "*"}}, .handleAuthRequests = True})
             If Not ScriptOn Then Call_("Emulation.setScriptExecutionDisabled", New With {.value = True})
             SizePage()
             _IsBrowserInitialized = True
@@ -262,7 +262,7 @@ Namespace CefSharp.WinForms
         Public Sub LoadUrl(url As String)
             If SessionId Is Nothing Then StartUrl = url : Return
             If Path.IsPathRooted(url) AndAlso File.Exists(url) Then url = New Uri(url).AbsoluteUri
-            Send("Page.navigate", New With {url})
+            Send("Page.navigate", New With {.url = MapUrl(url, True)})
         End Sub
 
         Public Sub LoadHtml(html As String)
@@ -364,12 +364,6 @@ Namespace CefSharp.WinForms
             Return New NavigationEntry With {.Url = Address, .DisplayUrl = Address, .Title = Title, .IsCurrent = True,
                 .SslStatus = PageSsl}
         End Function
-
-        Private ReadOnly Property RequestContext As IRequestContext Implements IBrowserHost.RequestContext
-            Get
-                Throw New NotImplementedException
-            End Get
-        End Property
 
         Private Function GetFrame(Id As String, Optional ParentId As String = Nothing) As Frame
             Dim Parent As Frame = Nothing
@@ -526,8 +520,9 @@ Namespace CefSharp.WinForms
             If Type = ResourceType.Image And BrowserSettings.ImageLoading = CefState.Disabled Then Cancel = True
             Dim Id = P("requestId")
             If Cancel Then
-                Send("Fetch.failRequest", New With {.requestId = Id, .errorReason = "BlockedByClient"})
+                Send("Fetch.failRequest", New With {.requestId = Id, .errorReason = "Aborted"})
                 Return
+            ElseIf SchemeFile(r.Url, Id) Then
             ElseIf HtmlFor.TryRemove(r.Url, Html) Then
                 Send("Fetch.fulfillRequest", New With {.requestId = Id, .responseCode = 200, .body = Convert.ToBase64String(Encoding.UTF8.GetBytes(Html)),
                      .responseHeaders = {New With {.name = "Content-Type", .value = "text/html; charset=utf-8"}}})
