@@ -1,7 +1,5 @@
-' Stand-in for CEF's request context and browser life span in the WinForms control: HTTP auth
-' (Fetch.authRequired) to the RequestHandler, folder schemes (served through Fetch under an http
-' host only this file answers), window.open / window.close to the LifeSpanHandler, the right click
-' to the page and the MenuHandler.
+' Stand-in for CEF's request context (folder schemes, served by Fetch as http://name.domain.cefscheme),
+' HTTP auth, popups, window.close and the right click, handed to the browser's handlers.
 Imports System.IO
 Imports System.Text.RegularExpressions
 
@@ -9,7 +7,6 @@ Namespace CefSharp.WinForms
 
     Partial Public Class ChromiumWebBrowser : Implements IRequestContext
 
-        ' "name://domain" -> folder; chromium loads it as http://name.domain.cefscheme.
         Private Shared ReadOnly Schemes As New Concurrent.ConcurrentDictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
         Private Shared Hooked As Boolean
         Friend PopupTargetId As String
@@ -26,58 +23,45 @@ Namespace CefSharp.WinForms
             Return True
         End Function
 
-        ''' <summary>Between a scheme address and the http address chromium loads for it.</summary>
         Friend Shared Function MapUrl(Url As String, ToChromium As Boolean) As String
-            Dim m = Regex.Match(If(Url, ""), If(ToChromium, "^(\w[\w+.-]*)://([^/?#]+)(.*)$", "^http://(.+)\.([^./]+)\.cefscheme(.*)$"), RegexOptions.IgnoreCase)
+            Dim m = Regex.Match(If(Url, ""), If(ToChromium, "^([^:/]+)://([^/?#]+)(.*)", "^http://(.+)\.([^./]+)\.cefscheme(.*)"))
             If Not m.Success OrElse Not Schemes.ContainsKey($"{m.Groups(1)}://{m.Groups(2)}") Then Return Url
             Return If(ToChromium, $"http://{m.Groups(1)}.{m.Groups(2)}.cefscheme", $"{m.Groups(1)}://{m.Groups(2)}") & m.Groups(3).Value
         End Function
 
-        ''' <summary>Answers a scheme request from its folder; False for any other address.</summary>
         Private Function SchemeFile(Url As String, Id As String) As Boolean
-            Dim m = Regex.Match(Url, "^([^:]+://[^/?#]+)/?([^?#]*)"), Folder As String = Nothing
-            If Not m.Success OrElse Not Schemes.TryGetValue(m.Groups(1).Value, Folder) Then Return False
-            Dim f = Path.GetFullPath(Path.Combine(Folder, Uri.UnescapeDataString(m.Groups(2).Value)))
-            Dim Ok = f.StartsWith(Path.GetFullPath(Folder)) AndAlso File.Exists(f)
-            Dim Ext = Path.GetExtension(f).TrimStart("."c).ToLower, Types = "html text/html htm text/html js text/javascript mjs text/javascript css text/css json application/json svg image/svg+xml png image/png gif image/gif jpg image/jpeg pdf application/pdf wasm application/wasm".Split(" "c)
-            Dim i = Array.IndexOf(Types, Ext)
+            Dim m = Regex.Match(Url, "^([^:]+://[^/?#]+)/?([^?#]*)"), Dir As String = Nothing
+            If Not m.Success OrElse Not Schemes.TryGetValue(m.Groups(1).Value, Dir) Then Return False
+            Dim f = Path.GetFullPath(Path.Combine(Dir, Uri.UnescapeDataString(m.Groups(2).Value))), Ok = f.StartsWith(Path.GetFullPath(Dir)) AndAlso File.Exists(f)
+            Dim t = " .html text/html .js text/javascript .mjs text/javascript .css text/css .json application/json .svg image/svg+xml .png image/png .pdf application/pdf".Split(" "c), i = Array.IndexOf(t, Path.GetExtension(f).ToLower)
             Send("Fetch.fulfillRequest", New With {.requestId = Id, .responseCode = If(Ok, 200, 404), .body = If(Ok, Convert.ToBase64String(File.ReadAllBytes(f)), ""),
-                 .responseHeaders = {New With {.name = "Content-Type", .value = If(i >= 0 And i Mod 2 = 0, Types(i + 1), "application/octet-stream")}}})
+                 .responseHeaders = {New With {.name = "Content-Type", .value = If(i > 0, t(i + 1), "application/octet-stream")}}})
             Return True
         End Function
 
         Private Class AuthCallback : Implements IAuthCallback
-            Friend Owner As ChromiumWebBrowser, Id As String
+            Friend Reply As Action(Of Object)
             Public Sub [Continue](username As String, password As String) Implements IAuthCallback.Continue
-                Owner.Send("Fetch.continueWithAuth", New With {.requestId = Id, .authChallengeResponse = New With {.response = "ProvideCredentials", username, password}})
+                Reply(New With {.response = "ProvideCredentials", username, password})
             End Sub
             Public Sub Cancel() Implements IAuthCallback.Cancel
-                Owner.Send("Fetch.continueWithAuth", New With {.requestId = Id, .authChallengeResponse = New With {.response = "CancelAuth"}})
+                Reply(New With {.response = "CancelAuth"})
             End Sub
         End Class
 
         Private Class PopupFeatures : Implements IPopupFeatures
-            Public ReadOnly Property X As Integer? Implements IPopupFeatures.X
-            Public ReadOnly Property Y As Integer? Implements IPopupFeatures.Y
-            Public ReadOnly Property Width As Integer? Implements IPopupFeatures.Width
-            Public ReadOnly Property Height As Integer? Implements IPopupFeatures.Height
-            Sub New(List As Object())
-                Dim F As New Dictionary(Of String, Integer), v As Integer
-                For Each s As String In List
-                    Dim p = s.Split("="c)
-                    If p.Length = 2 AndAlso Integer.TryParse(p(1), v) Then F(p(0).Trim.ToLower) = v
-                Next
-                Dim G = Function(k As String) If(F.ContainsKey(k), F(k), New Integer?)
-                _X = G("left") : _Y = G("top") : _Width = G("width") : _Height = G("height")
-            End Sub
+            Public Property X As Integer? Implements IPopupFeatures.X
+            Public Property Y As Integer? Implements IPopupFeatures.Y
+            Public Property Width As Integer? Implements IPopupFeatures.Width
+            Public Property Height As Integer? Implements IPopupFeatures.Height
         End Class
 
         Private Sub Requests_CdpEvent(Method As String, P As Dictionary(Of String, Object)) Handles Me.CdpEvent
-            If Not Hooked Then Hooked = True : AddHandler Cdp.Instance.BrowserEvent, AddressOf OnBrowserEvent
+            If Not Hooked Then Hooked = True : AddHandler Cdp.Instance.BrowserEvent, AddressOf OnTarget
             Select Case Method
                 Case "Fetch.authRequired"
-                    Dim a = P("authChallenge"), u As New Uri(a("origin")), cb As New AuthCallback With {.Owner = Me, .Id = P("requestId")}
-                    If RequestHandler Is Nothing OrElse Not RequestHandler.GetAuthCredentials(Me, Me, a("origin"), a.ContainsKey("source") AndAlso a("source") = "Proxy", u.Host, u.Port, If(a.ContainsKey("realm"), a("realm"), ""), a("scheme"), cb) Then cb.Cancel()
+                    Dim a = P("authChallenge"), u As New Uri(a("origin")), cb As New AuthCallback With {.Reply = Sub(r) Send("Fetch.continueWithAuth", New With {.requestId = P("requestId"), .authChallengeResponse = r})}
+                    If RequestHandler Is Nothing OrElse Not RequestHandler.GetAuthCredentials(Me, Me, a("origin"), a("source") = "Proxy", u.Host, u.Port, a("realm"), a("scheme"), cb) Then cb.Cancel()
                 Case "Page.frameNavigated"
                     P("frame")("url") = MapUrl(P("frame")("url"), False)
                 Case "Page.navigatedWithinDocument"
@@ -89,35 +73,35 @@ Namespace CefSharp.WinForms
             End Select
         End Sub
 
-        Private Shared Sub OnBrowserEvent(Method As String, P As Dictionary(Of String, Object))
-            If Not Method.StartsWith("Target.target") Then Return
-            Dim Info = If(P.ContainsKey("targetInfo"), P("targetInfo"), P), Id = If(Info.ContainsKey("openerId"), Info("openerId"), Info("targetId"))
-            Dim b = Cdp.Instance.Sessions.Values.Select(Function(s) TryCast(s.Target, ChromiumWebBrowser)).FirstOrDefault(Function(x) x?.TargetId = Id)
+        Private Shared Sub OnTarget(Method As String, P As Dictionary(Of String, Object))
+            Dim i = If(P.ContainsKey("targetInfo"), P("targetInfo"), P), Opener = Method = "Target.targetCreated" AndAlso i.ContainsKey("openerId") AndAlso i("type") = "page"
+            If Not Opener And Method <> "Target.targetDestroyed" Then Return
+            Dim b = Cdp.Instance.Sessions.Values.Select(Function(s) TryCast(s.Target, ChromiumWebBrowser)).FirstOrDefault(Function(x) x?.TargetId = i(If(Opener, "openerId", "targetId")))
             If b Is Nothing OrElse b.IsDisposed Then Return
-            If Method = "Target.targetCreated" And Info.ContainsKey("openerId") AndAlso Info("type") = "page" Then b.PopupTarget = Info("targetId") : b.Popup()
-            If Method = "Target.targetDestroyed" Then b.LifeSpanHandler?.DoClose(b, b)
+            If Opener Then b.PopupTarget = i("targetId") : b.Popup() Else b.LifeSpanHandler?.DoClose(b, b)
         End Sub
 
-        ''' <summary>Once window.open and its new target are both seen: the LifeSpanHandler's browser
-        ''' attaches to that target; a cancelled popup is closed.</summary>
+        ' After window.open and its target: the handler's new browser attaches to that target.
         Private Sub Popup()
             If PopupOpen Is Nothing Or PopupTarget Is Nothing Then Return
-            Dim o = PopupOpen, Id = PopupTarget, NewBrowser As IWebBrowser = Nothing
+            Dim o = PopupOpen, Id = PopupTarget, NewBrowser As IWebBrowser = Nothing, f As New PopupFeatures
             PopupOpen = Nothing : PopupTarget = Nothing
-            Dim f As New PopupFeatures(o("windowFeatures"))
+            For Each s As String In o("windowFeatures")
+                Dim p = s.Split("="c), v = If(p.Length = 2 AndAlso IsNumeric(p(1)), CInt(p(1)), New Integer?)
+                Select Case p(0).Trim.ToLower : Case "left" : f.X = v : Case "top" : f.Y = v : Case "width" : f.Width = v : Case "height" : f.Height = v : End Select
+            Next
             Dim Kind = If(f.Width.HasValue Or f.Height.HasValue, WindowOpenDisposition.NewPopup, WindowOpenDisposition.NewForegroundTab)
             If LifeSpanHandler IsNot Nothing AndAlso LifeSpanHandler.OnBeforePopup(Me, Me, GetMainFrame, o("url"), o("windowName"), Kind, o("userGesture"), f, Nothing, Nothing, False, NewBrowser) Then
                 Cdp.Instance.Send("Target.closeTarget", New With {.targetId = Id})
             ElseIf TypeOf NewBrowser Is ChromiumWebBrowser Then
-                CType(NewBrowser, ChromiumWebBrowser).PopupTargetId = Id : CType(NewBrowser, ChromiumWebBrowser).StartUrl = o("url")
+                With CType(NewBrowser, ChromiumWebBrowser) : .PopupTargetId = Id : .StartUrl = o("url") : End With
             End If
         End Sub
 
-        ''' <summary>The page gets the right click (its contextmenu event), then the MenuHandler.</summary>
         Private Sub RightClick(e As MouseEventArgs)
             If SessionId Is Nothing Then Return
-            Send("Input.dispatchMouseEvent", New With {.type = "mousePressed", .x = e.X, .y = e.Y, .button = "right", .buttons = 2, .clickCount = 1})
-            Send("Input.dispatchMouseEvent", New With {.type = "mouseReleased", .x = e.X, .y = e.Y, .button = "right", .buttons = 0, .clickCount = 1}).ContinueWith(
+            Send("Input.dispatchMouseEvent", New With {.type = "mousePressed", .x = e.X, .y = e.Y, .button = "right", .clickCount = 1})
+            Send("Input.dispatchMouseEvent", New With {.type = "mouseReleased", .x = e.X, .y = e.Y, .button = "right", .clickCount = 1}).ContinueWith(
                 Sub(t) Cdp.Instance.Post(Sub() MenuHandler?.OnBeforeContextMenu(Me, Me, GetMainFrame, Nothing, Nothing)))
         End Sub
 
