@@ -69,7 +69,7 @@ Namespace CefSharp.WinForms
                 Case "Fetch.requestPaused"
                     P("request")("url") = MapUrl(P("request")("url"), False)
                 Case "Page.windowOpen"
-                    PopupOpen = P : Popup()
+                    If P("userGesture") Then PopupOpen = P : Popup()
             End Select
         End Sub
 
