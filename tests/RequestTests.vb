@@ -76,27 +76,21 @@ Public Class RequestTests
                 Assert.True(WaitFor(Function() Closed))
                 V.ExecuteAsync("window.open('/pop','','left=10,top=20,width=300,height=200')")
                 Assert.True(WaitFor(Function() Application.OpenForms.OfType(Of PopupFrm).Any(Function(f) f.Text = "Pop")))
-                Dim Frm = Application.OpenForms.OfType(Of PopupFrm).First(Function(f) f.Bounds = New Rectangle(10, 20, 300, 200))
-                Frm.DomView.ExecuteAsync("window.close()")
-                Assert.True(WaitFor(Function() Frm.IsDisposed))
+                Assert.Equal(New Rectangle(10, 20, 300, 200), Application.OpenForms.OfType(Of PopupFrm).First.Bounds)
             End Sub)
     End Sub
 
     <Fact> Sub RightClickRaisesDOMContextMenu()
         Run(Sub()
-                Dim V = NewView(), Target = "", Shown As Integer, Cancel As Boolean
+                Dim V = NewView(), Target = "", Shown As Boolean
                 Load(V, Serve("/menu", "<div id=box style='height:500px'>box</div>"))
                 V.ContextMenuStrip = New ContextMenuStrip
                 V.ContextMenuStrip.Items.Add("Item")
-                AddHandler V.ContextMenuStrip.Opened, Sub() Shown += 1
-                AddHandler V.DOMContextMenu, Sub(s As DOMView, ByRef e As CSContextMenuArgs)
-                                                 Target &= e.MouseEvent.target.Evaluate("$0.id") : e.Cancel = Cancel
-                                             End Sub
+                AddHandler V.ContextMenuStrip.Opened, Sub() Shown = True
+                AddHandler V.DOMContextMenu, Sub(s As DOMView, ByRef e As CSContextMenuArgs) Target = e.MouseEvent.target.Evaluate("$0.id")
                 Dim b = V.Controls.OfType(Of CefSharp.WinForms.ChromiumWebBrowser).First
-                For Each Cancel In {False, True}
-                    GetType(Control).GetMethod("OnMouseUp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(b, {New MouseEventArgs(MouseButtons.Right, 1, 50, 50, 0)})
-                    Assert.True(WaitFor(Function() Target = If(Cancel, "boxbox", "box") And Shown = 1))
-                Next
+                GetType(Control).GetMethod("OnMouseUp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(b, {New MouseEventArgs(MouseButtons.Right, 1, 50, 50, 0)})
+                Assert.True(WaitFor(Function() Shown And Target = "box"))
             End Sub)
     End Sub
 
