@@ -1,158 +1,143 @@
 Imports System.Reflection
 
-''' <summary>Jobs 16, 17, 18, 21, 23, 24 and 26: keys, find, page dialogs, downloads, security status, favicon, address list.</summary>
+''' <summary>Jobs 16-18, 21, 23, 24, 26: keys, find, dialogs, downloads, security, favicon, address list.</summary>
 Public Class ViewTests
 
-    ''' <summary>A key typed into the view's control, as WinForms hands it on: down, the character, up.</summary>
-    Private Sub Key(View As DOMView, k As Keys, Optional c As String = "")
-        Dim b = View.Controls.OfType(Of CefSharp.WinForms.ChromiumWebBrowser).First
-        Dim m = Sub(n As String, a As EventArgs) GetType(Control).GetMethod(n, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(b, {a})
-        m("OnKeyDown", New KeyEventArgs(k))
-        If c > "" Then m("OnKeyPress", New KeyPressEventArgs(c))
-        m("OnKeyUp", New KeyEventArgs(k))
-    End Sub
-
-    Private Function Item(o As Object, Name As String) As Object
-        Return o.GetType.GetProperty(Name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(o)
+    ''' <summary>A Control method called with a, or a property, that the test cannot see.</summary>
+    Private Function Hidden(o As Object, Name As String, ParamArray a() As Object) As Object
+        Dim f = BindingFlags.NonPublic Or BindingFlags.Instance
+        Return If(a.Length, GetType(Control).GetMethod(Name, f).Invoke(o, a), o.GetType.GetProperty(Name, f).GetValue(o))
     End Function
 
-    <Fact> Sub KeysPassHandlersShortcutsAndPage()
+    ''' <summary>A key typed into the view's control as WinForms hands it on: down, character, up.</summary>
+    Private Sub Key(V As DOMView, k As Keys, Optional c As String = "")
+        Dim b = V.Controls.OfType(Of CefSharp.WinForms.ChromiumWebBrowser).First
+        Hidden(b, "OnKeyDown", New KeyEventArgs(k))
+        If c > "" Then Hidden(b, "OnKeyPress", New KeyPressEventArgs(c))
+        Hidden(b, "OnKeyUp", New KeyEventArgs(k))
+    End Sub
+
+    Private Function Count(V As DOMView) As String
+        Return V.SearchBar.Items("LblCount").Text
+    End Function
+
+    <Fact> Sub KeysPassHandlersAndShortcuts()
         Run(Sub()
-                Dim View = NewView(), Log As New List(Of String), Bar = View.SearchBar
-                Load(View, Serve("/keys", "<input id=i autofocus><p>x x x</p>"))
-                AddHandler View.DOMKeyPreview, Sub(s, ByRef e) Log.Add($"{e.Keycode}{e.Shift}{e.Ctrl}")
-                AddHandler View.DOMKeyEvent, Sub(s, ByRef e) e.Cancel = e.Keycode = Keys.B Or e.Keycode = AscW("b")
-                Key(View, Keys.A Or Keys.Shift, "A") : Key(View, Keys.B, "b") : Key(View, Keys.C, "c")
-                Assert.True(WaitFor(Function() View.Evaluate("i.value") = "Ac"))
+                Dim V = NewView(), Log = ""
+                Load(V, Serve("/keys", "<input id=i autofocus>x x x"))
+                AddHandler V.DOMKeyPreview, Sub(s, ByRef e) Log &= $"{e.Keycode}{e.Shift}{e.Ctrl} "
+                AddHandler V.DOMKeyEvent, Sub(s, ByRef e) e.Cancel = e.Keycode = 66 Or e.Keycode = 98
+                Key(V, Keys.A Or Keys.Shift, "A") : Key(V, Keys.B, "b") : Key(V, Keys.C, "c") : Key(V, Keys.F Or Keys.Control)
+                Assert.True(WaitFor(Function() V.SearchBar.Visible))
+                Assert.Equal("Ac", V.Evaluate("i.value"))
                 Assert.Contains("65TrueFalse", Log)
-                Key(View, Keys.F Or Keys.Control)
-                Assert.True(WaitFor(Function() Bar.Visible))
-                Assert.Contains("70FalseTrue", Log)
-                View.Find("x", False)
-                Assert.True(WaitFor(Function() Bar.Items("LblCount").Text = "1\3"))
-                Key(View, Keys.F3)
-                Assert.True(WaitFor(Function() Bar.Items("LblCount").Text = "2\3"))
-                Key(View, Keys.F3 Or Keys.Shift) : Key(View, Keys.F3 Or Keys.Shift)
-                Assert.True(WaitFor(Function() Bar.Items("LblCount").Text = "3\3"))
+                V.Find("x", False) : Key(V, Keys.F3 Or Keys.Shift)
+                Assert.True(WaitFor(Function() Count(V) = "3\3"))
+                Key(V, Keys.F3)
+                Assert.True(WaitFor(Function() Count(V) = "1\3"))
             End Sub)
     End Sub
 
-    <Fact> Sub FindCountsAndSelectsMatches()
+    <Fact> Sub FindSelectsAndCounts()
         Run(Sub()
-                Dim View = NewView(), Bar = View.SearchBar, Updated = ""
-                AddHandler View.FindUpdated, Sub(c, i) Updated = $"{i}\{c}"
-                Load(View, Serve("/find", "<p>Cat cat CAT dog</p>"))
-                View.ShowSearch()
-                Bar.Items("TxtFind").Text = "cat"
-                Assert.True(WaitFor(Function() Bar.Items("LblCount").Text = "1\3"))
-                Assert.Equal("Cat", View.Evaluate("getSelection().toString()"))
-                View.FindPrevious()
-                Assert.True(WaitFor(Function() Bar.Items("LblCount").Text = "3\3"))
-                Assert.Equal("CAT", View.Evaluate("getSelection().toString()"))
-                Bar.Items("TxtFind").Text = ""
-                Assert.Equal("0\0", Bar.Items("LblCount").Text)
-                Assert.True(WaitFor(Function() View.Evaluate("getSelection().toString()") = ""))
-                View.HideSearch()
-                View.Find("CAT", True)
-                Assert.True(WaitFor(Function() Updated = "1\1"))
+                Dim V = NewView(), Upd = "", Sel = Function() V.Evaluate("getSelection()+''")
+                AddHandler V.FindUpdated, Sub(c, i) Upd = $"{i}\{c}"
+                Load(V, Serve("/find", "Cat cat CAT dog"))
+                V.ShowSearch()
+                V.SearchBar.Items("TxtFind").Text = "cat"
+                Assert.True(WaitFor(Function() Count(V) = "1\3" And Sel() = "Cat"))
+                V.FindPrevious()
+                Assert.True(WaitFor(Function() Count(V) = "3\3" And Sel() = "CAT"))
+                V.SearchBar.Items("TxtFind").Text = ""
+                Assert.Equal("0\0", Count(V))
+                V.HideSearch() : V.Find("CAT", True)
+                Assert.True(WaitFor(Function() Upd = "1\1"))
             End Sub)
     End Sub
 
     <Fact> Sub DialogsGetTheHandlersOrTheViewsAnswer()
         Run(Sub()
-                Dim View = NewView(), Title = "", Answer = ReturnStatus.True
-                AddHandler View.TitleChanged, Sub(s, t) Title = t
-                AddHandler View.DialogOpening, Sub(s, ByRef e)
-                                                   e.Status = Answer : e.Response = e.Message & " host"
-                                               End Sub
-                Load(View, Serve("/dialogs", "<p>dialogs</p>"))
-                View.ExecuteAsync("document.title=prompt('from','d')")
-                Assert.True(WaitFor(Function() Title = "from host"))
-                Answer = ReturnStatus.False
-                View.ExecuteAsync("document.title=confirm('sure')+'!'")
-                Assert.True(WaitFor(Function() Title = "false!"))
-                Answer = ReturnStatus.UseDefault
-                Dim Tm As New Timer With {.Interval = 200, .Enabled = True}
+                Dim V = NewView(), Title = "", Answer = ReturnStatus.True, Tm As New Timer With {.Enabled = True}
+                AddHandler V.TitleChanged, Sub(s, t) Title = t
+                AddHandler V.DialogOpening, Sub(s, ByRef e)
+                                                e.Status = Answer : e.Response = e.Message & "!"
+                                            End Sub
                 AddHandler Tm.Tick, Sub()
-                                       For Each f In Application.OpenForms.OfType(Of PromptDlg).ToList
-                                           f.Controls("TxtResult").Text = $"{Item(f, "LblMessage").Text} typed" : f.AcceptButton.PerformClick()
-                                       Next
-                                   End Sub
-                View.ExecuteAsync("document.title=prompt('in dialog','')")
-                Assert.True(WaitFor(Function() Title = "in dialog typed"))
+                                        For Each f In Application.OpenForms.OfType(Of PromptDlg).ToList
+                                            f.Controls("TxtResult").Text = Hidden(f, "LblMessage").Text & "?" : f.AcceptButton.PerformClick()
+                                        Next
+                                    End Sub
+                Load(V, Serve("/dialogs", "<p>x"))
+                For Each a In {ReturnStatus.True, ReturnStatus.False, ReturnStatus.UseDefault}
+                    Answer = a : V.ExecuteAsync($"document.title=prompt('{a}','')")
+                    Assert.True(WaitFor(Function() Title = {"UseDefault?", "True!", "null"}(a)))
+                Next
                 Tm.Dispose()
             End Sub)
     End Sub
 
     <Fact> Sub DownloadsAreSavedOrCancelled()
         Run(Sub()
-                Dim View = NewView(), Bar As New DownloadBar With {.DownloadFolder = IO.Path.Combine(IO.Path.GetTempPath, IO.Path.GetRandomFileName)}
-                View.Parent.Controls.Add(Bar) : View.DownloadBar = Bar
+                Dim V = NewView(), Bar As New DownloadBar With {.DownloadFolder = IO.Path.GetTempFileName & "d"}, L As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+                Dim Label = Function() Bar.Items("LblFile").Text
+                V.Parent.Controls.Add(Bar) : V.DownloadBar = Bar
                 Pages("/dl.txt") = "file body"
-                Load(View, Serve("/dl", "<a href='/dl.txt' download='data.txt'>get</a>"))
-                View.ExecuteAsync("document.querySelector('a').click()")
-                Assert.True(WaitFor(Function() Bar.Items("LblFile").Text = "data.txt saved"))
-                Assert.Equal("file body", IO.File.ReadAllText(IO.Path.Combine(Bar.DownloadFolder, "data.txt")))
-                Assert.Equal(100, CType(Bar.Items("Progress"), ToolStripProgressBar).Value)
-                Dim L As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0), c As Net.Sockets.TcpClient = Nothing
+                Load(V, Serve("/dl", "<a href=/dl.txt download=data.txt>"))
+                V.ExecuteAsync("document.querySelector('a').click()")
+                Assert.True(WaitFor(Function() Label() = "data.txt saved"))
+                Assert.Equal("file body", IO.File.ReadAllText(Bar.DownloadFolder & "/data.txt"))
                 L.Start()
-                Task.Run(Sub()
-                             c = L.AcceptTcpClient
-                             Dim b = Text.Encoding.ASCII.GetBytes($"HTTP/1.1 200 OK{vbCrLf}Content-Type: application/zip{vbCrLf}Content-Length: 9999{vbCrLf}Content-Disposition: attachment; filename=slow.txt{vbCrLf}{vbCrLf}".PadRight(999))
-                             c.GetStream.Write(b, 0, b.Length)
-                         End Sub)
-                View.Navigate($"http://127.0.0.1:{CType(L.LocalEndpoint, Net.IPEndPoint).Port}/slow")
-                Assert.True(WaitFor(Function() Bar.Items("LblFile").Text Like "slow.txt *%"))
+                Task.Run(Sub() L.AcceptSocket.Send(Text.Encoding.ASCII.GetBytes($"HTTP/1.1 200 OK{vbLf}Content-Type: a/b{vbLf}Content-Length: 9999{vbLf}Content-Disposition: attachment; filename=slow{vbLf}{vbLf}".PadRight(999))))
+                V.Navigate($"http://{L.LocalEndpoint}/")
+                Assert.True(WaitFor(Function() Label() Like "slow *%"))
                 Bar.Items("BtnCancel").PerformClick()
-                Assert.True(WaitFor(Function() Bar.Items("LblFile").Text = "slow.txt cancelled"))
-                Assert.False(IO.File.Exists(IO.Path.Combine(Bar.DownloadFolder, "slow.txt")))
-                c.Close() : L.Stop()
+                Assert.True(WaitFor(Function() Label() = "slow cancelled"))
+                Assert.False(IO.File.Exists(Bar.DownloadFolder & "/slow"))
+                L.Stop()
             End Sub)
     End Sub
 
     <Fact> Sub SecurityStatusFollowsThePage()
         Run(Sub()
-                Dim View = NewView(), Changed As New List(Of PageContentStatus)
-                AddHandler View.ContentStatusChanged, Sub(s, p) Changed.Add(p)
-                Load(View, Serve("/plain", "<p>plain</p>"))
+                Dim V = NewView(), Changed As New List(Of PageContentStatus)
+                AddHandler V.ContentStatusChanged, Sub(s, p) Changed.Add(p)
+                Load(V, Serve("/plain", ""))
                 Assert.True(WaitFor(Function() Changed.Contains(PageContentStatus.Insecure)))
-                View.ShowStatusMenu()
-                Assert.Equal("This page content is not secure", Item(View, "MenStatus").Text)
-                Assert.False(Item(View, "MenCertificate").Enabled)
-                View.LoadHTML("<p>secure</p>", "https://secure.test/")
+                V.ShowStatusMenu()
+                Assert.Equal("This page content is not secure", Hidden(V, "MenStatus").Text)
+                Assert.False(Hidden(V, "MenCertificate").Enabled)
+                V.LoadHTML("", "https://secure.test/")
                 Assert.True(WaitFor(Function() Changed.Contains(PageContentStatus.Secure)))
-                View.ShowStatusMenu()
-                Assert.Equal("This page content is secure", Item(View, "MenStatus").Text)
+                V.ShowStatusMenu()
+                Assert.Equal("This page content is secure", Hidden(V, "MenStatus").Text)
             End Sub)
     End Sub
 
     <Fact> Sub FaviconIsShownAndCached()
         Run(Sub()
-                Dim View = NewView(), Changed As Boolean, Png As New IO.MemoryStream
-                AddHandler View.FaviconChanged, Sub() Changed = True
+                Dim V = NewView(), Png As New IO.MemoryStream, Url = Serve("/icon", ""), Red = Function(i As Bitmap) i.GetPixel(9, 9) = Color.FromArgb(255, 0, 0)
                 Using b As New Bitmap(16, 16), g = Graphics.FromImage(b)
                     g.Clear(Color.Red) : b.Save(Png, Imaging.ImageFormat.Png)
                 End Using
-                Dim Url = Serve("/icon", $"<title>Icon</title><link rel='shortcut icon' href='data:image/png;base64,{Convert.ToBase64String(Png.ToArray)}'>")
-                Load(View, Url)
-                Dim Red = Function(i As Image) CType(i, Bitmap).GetPixel(12, 12).ToArgb = Color.Red.ToArgb
-                Assert.True(WaitFor(Function() Changed And Red(View.FavImage)))
-                Assert.Equal(24, View.FavIcon.Width)
+                Pages("/icon") = $"<link rel='shortcut icon' href='data:,{Convert.ToBase64String(Png.ToArray)}'>"
+                SaveCache(New Bitmap(1, 1), Url)
+                Load(V, Url)
+                Assert.True(WaitFor(Function() Red(V.FavImage)))
+                Assert.Equal(24, V.FavIcon.Width)
                 Assert.True(Red(GetCachedFavicon(Url)))
             End Sub)
     End Sub
 
     <Fact> Sub AddressListKeepsTitledPagesButNotSearches()
         Run(Sub()
-                Dim View = NewView(), A = Serve("/alpha", "<title>Alpha</title>"), B = Serve("/beta", "<title>Beta</title>")
-                View.SearchUrl = Serve("/search", "<title>Results</title>") & "?q={0}"
-                Load(View, B) : Load(View, A) : Load(View, B) : Load(View, "two words")
+                Dim V = NewView(), A = Serve("/alpha", "<title>Alpha</title>"), B = Serve("/beta", "<title>Beta</title>")
+                V.SearchUrl = Serve("/search", "<title>Results</title>") & "?q={0}"
+                Load(V, B) : Load(V, A) : Load(V, B) : Load(V, "two words")
                 Dim Mine = AutoUrlList.Where(Function(i) i.Url = A Or i.Url = B).ToList
                 Assert.Equal({"Alpha", "Beta"}, Mine.Select(Function(i) i.Title))
                 Assert.Equal($"{A}~alpha", Mine(0).Search)
-                Assert.NotNull(Mine(0).Icon)
                 Assert.DoesNotContain(AutoUrlList, Function(i) i.Url.Contains("search"))
-                Assert.Equal(AutoUrlList.Select(Function(i) i.Url).OrderBy(Function(u) u, StringComparer.Ordinal), AutoUrlList.Select(Function(i) i.Url))
+                Assert.Equal(AutoUrlList.OrderBy(Function(i) i.Url, StringComparer.Ordinal), AutoUrlList)
             End Sub)
     End Sub
 

@@ -1,6 +1,6 @@
-' Stand-in for CEF's downloads: chromium saves into a folder of its own under a guid name
-' (Browser.setDownloadBehavior allowAndName); the DownloadHandler names the file, follows the
-' progress and may cancel (Browser.cancelDownload); the finished file is moved to its path.
+' Stand-in for CEF's downloads: chromium saves under a guid name (Browser.setDownloadBehavior
+' allowAndName); the DownloadHandler names the file, follows the progress and may cancel
+' (Browser.cancelDownload); the finished file is moved to its path.
 Imports System.IO
 
 Namespace CefSharp.WinForms
@@ -33,37 +33,29 @@ Namespace CefSharp.WinForms
             If SessionId IsNot Nothing Then RemoveHandler Cdp.Instance.BrowserEvent, AddressOf OnDownload
         End Sub
 
-        ' No download event has the MIME type: it comes from the response of that request.
+        ' No download event has the MIME type: it comes from the response.
         Private Sub OnResponse(Method As String, P As Dictionary(Of String, Object)) Handles Me.CdpEvent
-            If Method = "Network.responseReceived" AndAlso P("type") <> "Image" Then Mimes(P("response")("url")) = P("response")("mimeType")
+            If Method = "Network.responseReceived" AndAlso P("type") = "Document" Then Mimes(P("response")("url")) = P("response")("mimeType")
         End Sub
 
         Private Sub OnDownload(Method As String, P As Dictionary(Of String, Object))
-            Dim d As DownloadCallback = Nothing, h = DownloadHandler, m As String = Nothing
+            Dim d As DownloadCallback = Nothing, h = DownloadHandler, m As String = ""
             If Method = "Browser.downloadWillBegin" AndAlso Frames.ContainsKey(P("frameId")) Then
                 Mimes.TryRemove(P("url"), m)
-                d = New DownloadCallback With {.Guid = P("guid"), .Item = New DownloadItem With {.Url = P("url"), .SuggestedFileName = P("suggestedFilename"), .MimeType = If(m, ""), .IsInProgress = True}}
+                d = New DownloadCallback With {.Guid = P("guid"), .Item = New DownloadItem With {.Url = P("url"), .SuggestedFileName = P("suggestedFilename"), .MimeType = m, .IsInProgress = True}}
                 If h Is Nothing OrElse Not h.CanDownload(Me, Me, d.Item.Url, "GET") Then d.Cancel() : Return
                 Downloads(d.Guid) = d
                 h.OnBeforeDownload(Me, Me, d.Item, d)
             ElseIf Method = "Browser.downloadProgress" AndAlso Downloads.TryGetValue(P("guid"), d) Then
-                Dim i = d.Item, State As String = P("state")
+                Dim i = d.Item, Temp = Path.Combine(DownloadDir, d.Guid)
                 i.TotalBytes = P("totalBytes") : i.ReceivedBytes = P("receivedBytes")
-                If State <> "inProgress" Then
+                If P("state") <> "inProgress" Then
                     Downloads.TryRemove(d.Guid, Nothing)
-                    i.IsInProgress = False
-                    Dim Temp = Path.Combine(DownloadDir, d.Guid)
+                    i.IsInProgress = False : i.IsCancelled = True
                     Try
-                        If State = "completed" And i.FullPath > "" Then
-                            If File.Exists(i.FullPath) Then File.Delete(i.FullPath)
-                            File.Move(Temp, i.FullPath)
-                            i.IsComplete = True
-                        Else
-                            i.IsCancelled = True
-                            File.Delete(Temp)
-                        End If
+                        If P("state") = "completed" And i.FullPath > "" Then File.Delete(i.FullPath) : File.Move(Temp, i.FullPath) : i.IsCancelled = False : i.IsComplete = True
+                        File.Delete(Temp)
                     Catch
-                        i.IsCancelled = True
                     End Try
                 End If
                 h?.OnDownloadUpdated(Me, Me, i, d)

@@ -1,6 +1,5 @@
-' Stand-in for CEF's input handling in the WinForms control: the control's keys pass the
-' KeyboardHandler (OnPreKeyEvent, OnKeyEvent) on the CEF thread and, unless handled, go to the page
-' (Input.dispatchKeyEvent); its mouse goes to the page (Input.dispatchMouseEvent); the picture follows.
+' Stand-in for CEF's input: the control's keys pass the KeyboardHandler on the CEF thread and, unless
+' handled, reach the page (Input.dispatchKeyEvent), as its mouse does (Input.dispatchMouseEvent).
 Namespace CefSharp.WinForms
 
     Partial Public Class ChromiumWebBrowser
@@ -10,13 +9,11 @@ Namespace CefSharp.WinForms
         End Function
 
         Protected Overrides Sub OnKeyDown(e As KeyEventArgs)
-            MyBase.OnKeyDown(e)
-            SendKey(KeyType.RawKeyDown, e.KeyCode, e.Modifiers)
+            MyBase.OnKeyDown(e) : SendKey(KeyType.RawKeyDown, e.KeyCode, e.Modifiers)
         End Sub
 
         Protected Overrides Sub OnKeyUp(e As KeyEventArgs)
-            MyBase.OnKeyUp(e)
-            SendKey(KeyType.KeyUp, e.KeyCode, e.Modifiers)
+            MyBase.OnKeyUp(e) : SendKey(KeyType.KeyUp, e.KeyCode, e.Modifiers)
         End Sub
 
         Protected Overrides Sub OnKeyPress(e As KeyPressEventArgs)
@@ -25,27 +22,23 @@ Namespace CefSharp.WinForms
         End Sub
 
         Private Sub SendKey(Type As KeyType, Code As Integer, Mods As Keys, Optional Text As String = "")
-            Dim Flags = If(Mods.HasFlag(Keys.Shift), CefEventFlags.ShiftDown, 0) Or If(Mods.HasFlag(Keys.Control), CefEventFlags.ControlDown, 0) Or If(Mods.HasFlag(Keys.Alt), CefEventFlags.AltDown, 0)
+            Dim m = CInt(Mods) >> 16 ' Shift 1, Ctrl 2, Alt 4: CEF's flags are twice that
             Cdp.Instance.Post(
                 Sub()
-                    Dim Shortcut As Boolean, h = KeyboardHandler
-                    If h IsNot Nothing AndAlso (h.OnPreKeyEvent(Me, Me, Type, Code, Code, Flags, False, Shortcut) OrElse h.OnKeyEvent(Me, Me, Type, Code, Code, Flags, False)) Then Return
-                    ' CDP modifiers: Alt 1, Ctrl 2, Shift 8.
-                    Send("Input.dispatchKeyEvent", New With {.type = {"rawKeyDown", "keyDown", "keyUp", "char"}(Type), .windowsVirtualKeyCode = Code, .nativeVirtualKeyCode = Code,
-                         .modifiers = If(Mods.HasFlag(Keys.Alt), 1, 0) Or If(Mods.HasFlag(Keys.Control), 2, 0) Or If(Mods.HasFlag(Keys.Shift), 8, 0), .text = Text, .unmodifiedText = Text})
+                    Dim h = KeyboardHandler, Shortcut As Boolean
+                    If h IsNot Nothing AndAlso (h.OnPreKeyEvent(Me, Me, Type, Code, Code, m * 2, False, Shortcut) OrElse h.OnKeyEvent(Me, Me, Type, Code, Code, m * 2, False)) Then Return
+                    Send("Input.dispatchKeyEvent", New With {.type = {"rawKeyDown", "keyDown", "keyUp", "char"}(Type), .windowsVirtualKeyCode = Code,
+                         .modifiers = (m And 2) Or (m And 1) * 8 Or m \ 4, .text = Text, .unmodifiedText = Text})
                     RequestPaint()
                 End Sub)
         End Sub
 
         Protected Overrides Sub OnMouseMove(e As MouseEventArgs)
-            MyBase.OnMouseMove(e)
-            SendMouse("mouseMoved", e)
+            MyBase.OnMouseMove(e) : SendMouse("mouseMoved", e)
         End Sub
 
         Protected Overrides Sub OnMouseDown(e As MouseEventArgs)
-            MyBase.OnMouseDown(e)
-            Focus()
-            SendMouse("mousePressed", e)
+            MyBase.OnMouseDown(e) : Focus() : SendMouse("mousePressed", e)
         End Sub
 
         Protected Overrides Sub OnMouseUp(e As MouseEventArgs)
@@ -54,18 +47,17 @@ Namespace CefSharp.WinForms
         End Sub
 
         Protected Overrides Sub OnMouseWheel(e As MouseEventArgs)
-            MyBase.OnMouseWheel(e)
-            SendMouse("mouseWheel", e)
+            MyBase.OnMouseWheel(e) : SendMouse("mouseWheel", e)
         End Sub
 
-        ''' <summary>Right click: the MenuHandler's part (context menu issue) goes here.</summary>
+        ''' <summary>The place of the MenuHandler (context menu issue).</summary>
         Partial Private Sub RightClick(e As MouseEventArgs)
         End Sub
 
         Private Sub SendMouse(Type As String, e As MouseEventArgs)
             If SessionId Is Nothing Or e.Button = MouseButtons.Right Then Return
-            Send("Input.dispatchMouseEvent", New With {.type = Type, .x = e.X, .y = e.Y, .button = If(e.Button = MouseButtons.Left, "left", "none"),
-                 .buttons = If(e.Button = MouseButtons.Left, 1, 0), .clickCount = If(Type = "mouseMoved", 0, Math.Max(e.Clicks, 1)), .deltaX = 0, .deltaY = -e.Delta})
+            Dim Left = e.Button = MouseButtons.Left
+            Send("Input.dispatchMouseEvent", New With {.type = Type, .x = e.X, .y = e.Y, .button = If(Left, "left", "none"), .clickCount = If(Left, 1, 0), .deltaX = 0, .deltaY = -e.Delta})
             If Type <> "mouseMoved" Then RequestPaint()
         End Sub
 
