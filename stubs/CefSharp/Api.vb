@@ -33,15 +33,11 @@ Namespace CefSharp
 
     Public Enum CefFileDialogMode
         Open
-        OpenMultiple
-        OpenFolder
-        Save
     End Enum
 
     Public Enum CefReturnValue
         Cancel
         [Continue]
-        ContinueAsync
     End Enum
 
     Public Enum ResourceType
@@ -54,23 +50,12 @@ Namespace CefSharp
         SubResource
         [Object]
         Media
-        Worker
-        SharedWorker
-        Prefetch
-        Favicon
         Xhr
         Ping
-        ServiceWorker
-        CspReport
-        PluginResource
     End Enum
 
     <Flags> Public Enum UrlRequestFlags
         None = 0
-        SkipCache = 1
-        OnlyFromCache = 2
-        DisableCache = 4
-        AllowStoredCredentials = 8
     End Enum
 
     Public Enum WindowOpenDisposition
@@ -95,14 +80,6 @@ Namespace CefSharp
         DateInvalid = 2
         AuthorityInvalid = 4
         Revoked = 64
-    End Enum
-
-    Public Enum LogSeverity
-        [Default]
-        Verbose
-        Info
-        Warning
-        [Error]
     End Enum
 
     Public Interface IWebBrowser
@@ -265,9 +242,6 @@ Namespace CefSharp
     End Class
 
     Public Class NavigationEntry
-        Public Property Url As String
-        Public Property DisplayUrl As String
-        Public Property Title As String
         Public Property IsCurrent As Boolean
         Public Property SslStatus As SslStatus = New SslStatus(False, CertStatus.None, SslContentStatus.NormalContent, Nothing)
     End Class
@@ -337,42 +311,32 @@ Namespace CefSharp
     End Class
 
     Public Class ConsoleMessageEventArgs : Inherits EventArgs
-        Public ReadOnly Property Browser As IBrowser
-        Public ReadOnly Property Level As LogSeverity
         Public ReadOnly Property Message As String
-        Public ReadOnly Property Source As String
-        Public ReadOnly Property Line As Integer
-        Public Sub New(browser As IBrowser, level As LogSeverity, message As String, source As String, line As Integer)
-            _Browser = browser : _Level = level : _Message = message : _Source = source : _Line = line
+        Public Sub New(message As String)
+            _Message = message
         End Sub
     End Class
 
     Public Class LoadingStateChangedEventArgs : Inherits EventArgs
-        Public ReadOnly Property Browser As IBrowser
-        Public ReadOnly Property CanGoForward As Boolean
-        Public ReadOnly Property CanGoBack As Boolean
         Public ReadOnly Property IsLoading As Boolean
-        Public Sub New(browser As IBrowser, canGoBack As Boolean, canGoForward As Boolean, isLoading As Boolean)
-            _Browser = browser : _CanGoBack = canGoBack : _CanGoForward = canGoForward : _IsLoading = isLoading
+        Public Sub New(isLoading As Boolean)
+            _IsLoading = isLoading
         End Sub
     End Class
 
     Public Class FrameLoadStartEventArgs : Inherits EventArgs
-        Public ReadOnly Property Browser As IBrowser
         Public ReadOnly Property Frame As IFrame
-        Public ReadOnly Property Url As String
-        Public Sub New(browser As IBrowser, frame As IFrame)
-            _Browser = browser : _Frame = frame : _Url = frame.Url
+        Public Sub New(frame As IFrame)
+            _Frame = frame
         End Sub
     End Class
 
     Public Class FrameLoadEndEventArgs : Inherits EventArgs
-        Public ReadOnly Property Browser As IBrowser
         Public ReadOnly Property Frame As IFrame
         Public ReadOnly Property HttpStatusCode As Integer
         Public ReadOnly Property Url As String
-        Public Sub New(browser As IBrowser, frame As IFrame, httpStatusCode As Integer)
-            _Browser = browser : _Frame = frame : _HttpStatusCode = httpStatusCode : _Url = frame.Url
+        Public Sub New(frame As IFrame, httpStatusCode As Integer)
+            _Frame = frame : _HttpStatusCode = httpStatusCode : _Url = frame.Url
         End Sub
     End Class
 

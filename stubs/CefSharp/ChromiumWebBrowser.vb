@@ -353,7 +353,7 @@ Namespace CefSharp.WinForms
                 Function(t)
                     Dim Entries As New List(Of NavigationEntry), i = 0
                     For Each n In t.Result("entries")
-                        Entries.Add(New NavigationEntry With {.Url = n("url"), .DisplayUrl = n("url"), .Title = n("title"), .IsCurrent = i = t.Result("currentIndex")})
+                        Entries.Add(New NavigationEntry With {.IsCurrent = i = t.Result("currentIndex")})
                         i += 1
                     Next
                     Return Entries
@@ -361,7 +361,7 @@ Namespace CefSharp.WinForms
         End Function
 
         Private Function GetVisibleNavigationEntry() As NavigationEntry Implements IBrowserHost.GetVisibleNavigationEntry
-            Return New NavigationEntry With {.Url = Address, .DisplayUrl = Address, .Title = Title, .IsCurrent = True,
+            Return New NavigationEntry With {.IsCurrent = True,
                 .SslStatus = PageSsl}
         End Function
 
@@ -381,7 +381,7 @@ Namespace CefSharp.WinForms
             End If
             _IsLoading = Value
             DisplayHandler?.OnLoadingProgressChange(Me, Me, If(Value, 0.1, 1))
-            RaiseEvent LoadingStateChanged(Me, New LoadingStateChangedEventArgs(Me, CanGoBack, CanGoForward, Value))
+            RaiseEvent LoadingStateChanged(Me, New LoadingStateChangedEventArgs(Value))
         End Sub
 
         Private Sub SetAddress(Url As String)
@@ -428,7 +428,7 @@ Namespace CefSharp.WinForms
                         SetAddress(f.Url)
                         If Not IsLoading Then SetLoading(True)
                     End If
-                    RaiseEvent FrameLoadStart(Me, New FrameLoadStartEventArgs(Me, f))
+                    RaiseEvent FrameLoadStart(Me, New FrameLoadStartEventArgs(f))
                 Case "Page.navigatedWithinDocument"
                     If P("frameId") = TargetId Then SetAddress(P("url"))
                 Case "Page.domContentEventFired"
@@ -436,7 +436,7 @@ Namespace CefSharp.WinForms
                 Case "Page.frameStoppedLoading"
                     If Frames.TryGetValue(P("frameId"), f) AndAlso f.Status.HasValue Then
                         Dim Status = f.Status.Value : f.Status = Nothing
-                        RaiseEvent FrameLoadEnd(Me, New FrameLoadEndEventArgs(Me, f, Status))
+                        RaiseEvent FrameLoadEnd(Me, New FrameLoadEndEventArgs(f, Status))
                         If f.IsMain Then
                             ReadTitle()
                             If IsLoading Then SetLoading(False)
@@ -482,12 +482,7 @@ Namespace CefSharp.WinForms
 
         Private Sub OnConsole(P As Dictionary(Of String, Object))
             Dim Text = String.Join(" ", CType(P("args"), Object()).Select(Function(a) If(a.ContainsKey("value"), a("value"), If(a.ContainsKey("description"), a("description"), a("type")))))
-            Dim Level = If(P("type") = "error", LogSeverity.Error, If(P("type") = "warning", LogSeverity.Warning, LogSeverity.Info))
-            Dim Source = "", Line = 0
-            If P.ContainsKey("stackTrace") AndAlso P("stackTrace")("callFrames").Length > 0 Then
-                Source = P("stackTrace")("callFrames")(0)("url") : Line = P("stackTrace")("callFrames")(0)("lineNumber") + 1
-            End If
-            Dim e As New ConsoleMessageEventArgs(Me, Level, Text, Source, Line)
+            Dim e As New ConsoleMessageEventArgs(Text)
             If DisplayHandler IsNot Nothing AndAlso DisplayHandler.OnConsoleMessage(Me, e) Then Return
             RaiseEvent ConsoleMessage(Me, e)
         End Sub
