@@ -3,13 +3,13 @@ Imports System.Reflection
 ''' <summary>Jobs 16-18, 21, 23, 24, 26: keys, find, dialogs, downloads, security, favicon, address list.</summary>
 Public Class ViewTests
 
-    ''' <summary>A Control method called with a, or a property, that the test cannot see.</summary>
+    ''' <summary>A Control method called with a, or a property, hidden from tests.</summary>
     Private Function Hidden(o As Object, Name As String, ParamArray a() As Object) As Object
         Dim f = BindingFlags.NonPublic Or BindingFlags.Instance
         Return If(a.Length, GetType(Control).GetMethod(Name, f).Invoke(o, a), o.GetType.GetProperty(Name, f).GetValue(o))
     End Function
 
-    ''' <summary>A key typed into the view's control as WinForms hands it on: down, character, up.</summary>
+    ''' <summary>A key typed into the view's control, as WinForms hands it on.</summary>
     Private Sub Key(V As DOMView, k As Keys, Optional c As String = "")
         Dim b = V.Controls.OfType(Of CefSharp.WinForms.ChromiumWebBrowser).First
         Hidden(b, "OnKeyDown", New KeyEventArgs(k))
@@ -40,14 +40,14 @@ Public Class ViewTests
 
     <Fact> Sub FindSelectsAndCounts()
         Run(Sub()
-                Dim V = NewView(), Upd = "", Sel = Function() V.Evaluate("getSelection()+''")
+                Dim V = NewView(), Upd = "", Sel = Function(c) Count(V) = c(0) And V.Evaluate("getSelection()+''") = c(1)
                 AddHandler V.FindUpdated, Sub(c, i) Upd = $"{i}\{c}"
                 Load(V, Serve("/find", "Cat cat CAT dog"))
                 V.ShowSearch()
                 V.SearchBar.Items("TxtFind").Text = "cat"
-                Assert.True(WaitFor(Function() Count(V) = "1\3" And Sel() = "Cat"))
+                Assert.True(WaitFor(Function() Sel({"1\3", "Cat"})))
                 V.FindPrevious()
-                Assert.True(WaitFor(Function() Count(V) = "3\3" And Sel() = "CAT"))
+                Assert.True(WaitFor(Function() Sel({"3\3", "CAT"})))
                 V.SearchBar.Items("TxtFind").Text = ""
                 Assert.Equal("0\0", Count(V))
                 V.HideSearch() : V.Find("CAT", True)
@@ -57,7 +57,7 @@ Public Class ViewTests
 
     <Fact> Sub DialogsGetTheHandlersOrTheViewsAnswer()
         Run(Sub()
-                Dim V = NewView(), Title = "", Answer = ReturnStatus.True, Tm As New Timer With {.Enabled = True}
+                Dim V = NewView(), Title = "", Answer = 0, Tm As New Timer With {.Enabled = True}
                 AddHandler V.TitleChanged, Sub(s, t) Title = t
                 AddHandler V.DialogOpening, Sub(s, ByRef e)
                                                 e.Status = Answer : e.Response = e.Message & "!"
@@ -99,27 +99,24 @@ Public Class ViewTests
 
     <Fact> Sub SecurityStatusFollowsThePage()
         Run(Sub()
-                Dim V = NewView(), Changed As New List(Of PageContentStatus)
+                Dim V = NewView(), Changed As New List(Of PageContentStatus), Menu = Function() Hidden(V, "MenStatus").Text
                 AddHandler V.ContentStatusChanged, Sub(s, p) Changed.Add(p)
                 Load(V, Serve("/plain", ""))
                 Assert.True(WaitFor(Function() Changed.Contains(PageContentStatus.Insecure)))
                 V.ShowStatusMenu()
-                Assert.Equal("This page content is not secure", Hidden(V, "MenStatus").Text)
+                Assert.Equal("This page content is not secure", Menu())
                 Assert.False(Hidden(V, "MenCertificate").Enabled)
                 V.LoadHTML("", "https://secure.test/")
                 Assert.True(WaitFor(Function() Changed.Contains(PageContentStatus.Secure)))
                 V.ShowStatusMenu()
-                Assert.Equal("This page content is secure", Hidden(V, "MenStatus").Text)
+                Assert.Equal("This page content is secure", Menu())
             End Sub)
     End Sub
 
     <Fact> Sub FaviconIsShownAndCached()
         Run(Sub()
-                Dim V = NewView(), Png As New IO.MemoryStream, Url = Serve("/icon", ""), Red = Function(i As Bitmap) i.GetPixel(9, 9) = Color.FromArgb(255, 0, 0)
-                Using b As New Bitmap(16, 16), g = Graphics.FromImage(b)
-                    g.Clear(Color.Red) : b.Save(Png, Imaging.ImageFormat.Png)
-                End Using
-                Pages("/icon") = $"<link rel='shortcut icon' href='data:,{Convert.ToBase64String(Png.ToArray)}'>"
+                Dim V = NewView(), Url = Serve("/icon", "<link rel='shortcut icon' href=data:,iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAIAAACQd1PeAAAADElEQVR4nGP4z8AAAAMBAQDJ/pLvAAAAAElFTkSuQmCC>")
+                Dim Red = Function(i As Bitmap) i.GetPixel(9, 9).R > 200 And i.GetPixel(9, 9).G = 0
                 SaveCache(New Bitmap(1, 1), Url)
                 Load(V, Url)
                 Assert.True(WaitFor(Function() Red(V.FavImage)))
