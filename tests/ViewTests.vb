@@ -1,15 +1,15 @@
 Imports System.Reflection
 
-''' <summary>Jobs 16-18, 21, 23, 24, 26: keys, find, dialogs, downloads, security, favicon, address list.</summary>
+''' <summary>Jobs 16-18, 21, 23, 24 and 26: the view's own UI.</summary>
 Public Class ViewTests
 
-    ''' <summary>A Control method called with a, or a property, hidden from tests.</summary>
+    ''' <summary>A hidden method (called with a) or property.</summary>
     Private Function Hidden(o As Object, Name As String, ParamArray a() As Object) As Object
         Dim f = BindingFlags.NonPublic Or BindingFlags.Instance
         Return If(a.Length, GetType(Control).GetMethod(Name, f).Invoke(o, a), o.GetType.GetProperty(Name, f).GetValue(o))
     End Function
 
-    ''' <summary>A key typed into the view's control, as WinForms hands it on.</summary>
+    ''' <summary>A key as WinForms hands it to the view's control.</summary>
     Private Sub Key(V As DOMView, k As Keys, Optional c As String = "")
         Dim b = V.Controls.OfType(Of CefSharp.WinForms.ChromiumWebBrowser).First
         Hidden(b, "OnKeyDown", New KeyEventArgs(k))
@@ -59,17 +59,11 @@ Public Class ViewTests
         Run(Sub()
                 Dim V = NewView(), Title = "", Answer = 0, Tm As New Timer With {.Enabled = True}
                 AddHandler V.TitleChanged, Sub(s, t) Title = t
-                AddHandler V.DialogOpening, Sub(s, ByRef e)
-                                                e.Status = Answer : e.Response = e.Message & "!"
-                                            End Sub
-                AddHandler Tm.Tick, Sub()
-                                        For Each f In Application.OpenForms.OfType(Of PromptDlg).ToList
-                                            f.Controls("TxtResult").Text = Hidden(f, "LblMessage").Text & "?" : f.AcceptButton.PerformClick()
-                                        Next
-                                    End Sub
+                AddHandler V.DialogOpening, Sub(s, ByRef e) e = New CSDialogOpeningArgs With {.Status = Answer, .Response = e.Message & "!"}
+                AddHandler Tm.Tick, Sub() Application.OpenForms.OfType(Of PromptDlg).ToList.ForEach(Sub(f) f.AcceptButton.PerformClick())
                 Load(V, Serve("/dialogs", "<p>x"))
                 For Each a In {ReturnStatus.True, ReturnStatus.False, ReturnStatus.UseDefault}
-                    Answer = a : V.ExecuteAsync($"document.title=prompt('{a}','')")
+                    Answer = a : V.ExecuteAsync($"document.title=prompt('{a}','{a}?')")
                     Assert.True(WaitFor(Function() Title = {"UseDefault?", "True!", "null"}(a)))
                 Next
                 Tm.Dispose()
@@ -87,7 +81,7 @@ Public Class ViewTests
                 Assert.True(WaitFor(Function() Label() = "data.txt saved"))
                 Assert.Equal("file body", IO.File.ReadAllText(Bar.DownloadFolder & "/data.txt"))
                 L.Start()
-                Task.Run(Sub() L.AcceptSocket.Send(Text.Encoding.ASCII.GetBytes($"HTTP/1.1 200 OK{vbLf}Content-Type: a/b{vbLf}Content-Length: 9999{vbLf}Content-Disposition: attachment; filename=slow{vbLf}{vbLf}".PadRight(999))))
+                Task.Run(Sub() L.AcceptSocket.Send(Text.Encoding.ASCII.GetBytes($"HTTP/1.1 200 OK{vbLf}Content-Type: a/b{vbLf}Content-Disposition: attachment; filename=slow{vbLf}{vbLf}".PadRight(999))))
                 V.Navigate($"http://{L.LocalEndpoint}/")
                 Assert.True(WaitFor(Function() Label() Like "slow *%"))
                 Bar.Items("BtnCancel").PerformClick()

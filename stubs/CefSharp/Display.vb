@@ -1,10 +1,10 @@
-' Stand-in for what CEF tells the handlers of the shown page, on the CEF thread: find results (the
-' page's window.find), page dialogs, the SslStatus of its navigation entry, its favicon URLs.
+' Stand-in for what CEF tells handlers of the page: find results (window.find), page dialogs, the
+' SslStatus of its navigation entry, its favicon URLs.
 Imports System.Security.Cryptography.X509Certificates
 
 Namespace CefSharp.WinForms
 
-    Partial Public Class ChromiumWebBrowser
+    Partial Public Class ChromiumWebBrowser : Implements IJsDialogCallback
 
         Private PageSsl As New SslStatus(False, CertStatus.None, SslContentStatus.NormalContent, Nothing)
         Private FindKey As String = "", FindIndex As Integer
@@ -14,9 +14,8 @@ Namespace CefSharp.WinForms
             FindKey = matchCase & searchText
             Cdp.Instance.Post(
                 Sub()
-                    Dim r = Call_("Runtime.evaluate", New With {.returnByValue = True, .expression = $"(function(t,c,x,n,i){{if({j.Serialize(First)})getSelection().removeAllRanges();" &
-                        $"if(!c){{x=x.toLowerCase();t=t.toLowerCase()}}while(t&&(i=x.indexOf(t,i+1))>=0)n++;if(n)find(t,c,{j.Serialize(Not forward)},true);return n}})" &
-                        $"({j.Serialize(searchText)},{j.Serialize(matchCase)},document.body.innerText,0,-1)"})
+                    Dim r = Call_("Runtime.evaluate", New With {.returnByValue = True, .expression = $"(function(t,c){{if({j.Serialize(First)})getSelection().removeAllRanges();" &
+                        $"var n=t?(document.body.innerText.match(RegExp(t.replace(/\W/g,'\\$&'),c?'g':'gi'))||[]).length:0;if(n)find(t,c,{j.Serialize(Not forward)},true);return n}})({j.Serialize(searchText)},{j.Serialize(matchCase)})"})
                     Dim n = If(r?("result")("value"), 0)
                     FindIndex = If(n = 0, 0, If(First, 1, (FindIndex + If(forward, 0, n - 2)) Mod n + 1))
                     FindHandler?.OnFindResult(Me, Me, 1, n, Nothing, FindIndex, True)
@@ -29,18 +28,15 @@ Namespace CefSharp.WinForms
             If clearSelection Then Send("Runtime.evaluate", New With {.expression = "getSelection().removeAllRanges()"}) : RequestPaint()
         End Sub
 
-        Private Class DialogCallback : Implements IJsDialogCallback
-            Friend Browser As ChromiumWebBrowser
-            Public Sub [Continue](success As Boolean, Optional userInput As String = "") Implements IJsDialogCallback.Continue
-                Browser.Send("Page.handleJavaScriptDialog", New With {.accept = success, .promptText = If(userInput, "")})
-                Browser.RequestPaint()
-            End Sub
-        End Class
+        ''' <summary>The answer to the page's dialog (one at a time).</summary>
+        Private Sub DialogContinue(success As Boolean, Optional userInput As String = "") Implements IJsDialogCallback.Continue
+            Send("Page.handleJavaScriptDialog", New With {.accept = success, .promptText = If(userInput, "")}) : RequestPaint()
+        End Sub
 
         Private Sub OnDisplay(Method As String, P As Dictionary(Of String, Object)) Handles Me.CdpEvent
             If Method = "Page.javascriptDialogOpening" Then
-                Dim Cb As New DialogCallback With {.Browser = Me}, Suppress As Boolean, Type = Array.IndexOf({"alert", "confirm", "prompt"}, P("type"))
-                If Type < 0 OrElse JsDialogHandler Is Nothing OrElse Not JsDialogHandler.OnJSDialog(Me, Me, P("url"), Type, P("message"), If(P.ContainsKey("defaultPrompt"), P("defaultPrompt"), ""), Cb, Suppress) Then Cb.Continue(Not Suppress)
+                Dim Suppress As Boolean, Type = Array.IndexOf({"alert", "confirm", "prompt"}, P("type"))
+                If Type < 0 OrElse JsDialogHandler Is Nothing OrElse Not JsDialogHandler.OnJSDialog(Me, Me, P("url"), Type, P("message"), If(P.ContainsKey("defaultPrompt"), P("defaultPrompt"), ""), Me, Suppress) Then DialogContinue(Not Suppress)
             ElseIf Method = "Network.responseReceived" Then
                 Dim r = P("response"), u As String = r("url"), Cert As X509Certificate2 = Nothing, Status = CertStatus.None
                 If P("type") = "Document" AndAlso P("frameId") = TargetId Then

@@ -1,6 +1,5 @@
-' Stand-in for CEF's downloads: chromium saves under a guid name (Browser.setDownloadBehavior
-' allowAndName); the DownloadHandler names the file, follows the progress and may cancel
-' (Browser.cancelDownload); the finished file is moved to its path.
+' Stand-in for CEF's downloads (Browser.setDownloadBehavior allowAndName, download events,
+' Browser.cancelDownload) for the DownloadHandler; the file is moved from its guid name when done.
 Imports System.IO
 
 Namespace CefSharp.WinForms
@@ -42,7 +41,7 @@ Namespace CefSharp.WinForms
             Dim d As DownloadCallback = Nothing, h = DownloadHandler, m As String = ""
             If Method = "Browser.downloadWillBegin" AndAlso Frames.ContainsKey(P("frameId")) Then
                 Mimes.TryRemove(P("url"), m)
-                d = New DownloadCallback With {.Guid = P("guid"), .Item = New DownloadItem With {.Url = P("url"), .SuggestedFileName = P("suggestedFilename"), .MimeType = m, .IsInProgress = True}}
+                d = New DownloadCallback With {.Guid = P("guid"), .Item = New DownloadItem With {.Url = P("url"), .SuggestedFileName = P("suggestedFilename"), .MimeType = If(m, ""), .IsInProgress = True}}
                 If h Is Nothing OrElse Not h.CanDownload(Me, Me, d.Item.Url, "GET") Then d.Cancel() : Return
                 Downloads(d.Guid) = d
                 h.OnBeforeDownload(Me, Me, d.Item, d)
@@ -53,7 +52,7 @@ Namespace CefSharp.WinForms
                     Downloads.TryRemove(d.Guid, Nothing)
                     i.IsInProgress = False : i.IsCancelled = True
                     Try
-                        If P("state") = "completed" And i.FullPath > "" Then File.Delete(i.FullPath) : File.Move(Temp, i.FullPath) : i.IsCancelled = False : i.IsComplete = True
+                        If P("state") = "completed" And i.FullPath > "" Then File.Copy(Temp, i.FullPath, True) : i.IsCancelled = False : i.IsComplete = True
                         File.Delete(Temp)
                     Catch
                     End Try

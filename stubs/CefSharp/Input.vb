@@ -1,5 +1,5 @@
-' Stand-in for CEF's input: the control's keys pass the KeyboardHandler on the CEF thread and, unless
-' handled, reach the page (Input.dispatchKeyEvent), as its mouse does (Input.dispatchMouseEvent).
+' Stand-in for CEF's input: keys pass the KeyboardHandler (CEF thread) and, unless handled, reach the
+' page (Input.dispatchKeyEvent), as the mouse does (Input.dispatchMouseEvent).
 Namespace CefSharp.WinForms
 
     Partial Public Class ChromiumWebBrowser
@@ -28,7 +28,7 @@ Namespace CefSharp.WinForms
                     Dim h = KeyboardHandler, Shortcut As Boolean
                     If h IsNot Nothing AndAlso (h.OnPreKeyEvent(Me, Me, Type, Code, Code, m * 2, False, Shortcut) OrElse h.OnKeyEvent(Me, Me, Type, Code, Code, m * 2, False)) Then Return
                     Send("Input.dispatchKeyEvent", New With {.type = {"rawKeyDown", "keyDown", "keyUp", "char"}(Type), .windowsVirtualKeyCode = Code,
-                         .modifiers = (m And 2) Or (m And 1) * 8 Or m \ 4, .text = Text, .unmodifiedText = Text})
+                         .modifiers = (m And 2) Or (m And 1) * 8 Or m \ 4, .text = Text})
                     RequestPaint()
                 End Sub)
         End Sub
