@@ -204,6 +204,7 @@ Partial Public Class DOMView
         Browser.DisplayHandler = Me
         Browser.FindHandler = Me
         SetSecurityProtocol()
+        RegisterScheme("pdfjs", "viewer", PDFCachePath & "..")
     End Sub
 
     Private Sub Browser_Resize(Sender As Object, e As EventArgs) Handles MyClass.Resize

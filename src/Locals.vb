@@ -67,10 +67,11 @@ Public Module Locals
         End Using
     End Function
 
-    ''' <summary>PDF downloads: the cache/ folder of the pdfjs scheme's root (beside web/). Ends with a separator.</summary>
+    ''' <summary>PDF downloads: the cache/ folder of the pdfjs scheme's root, beside the viewer's web/
+    ''' that the build puts next to the library. Ends with a separator.</summary>
     Public ReadOnly Property PDFCachePath As String
         Get
-            Return IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath, "CSBrowser", "pdfjs", "cache")).FullName & IO.Path.DirectorySeparatorChar
+            Return IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetDirectoryName(GetType(Locals).Assembly.Location), "pdfjs", "cache")).FullName & IO.Path.DirectorySeparatorChar
         End Get
     End Property
 

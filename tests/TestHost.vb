@@ -45,7 +45,7 @@ Public Module TestHost
                                     c.Response.StatusCode = 404 : Page = "<title>Missing</title>Not found"
                                 End If
                                 Dim b = Text.Encoding.UTF8.GetBytes(Page)
-                                c.Response.ContentType = If(Path.EndsWith(".png"), "image/png", "text/html; charset=utf-8")
+                                c.Response.ContentType = If(Path.EndsWith(".png"), "image/png", If(Path.EndsWith(".pdf"), "application/pdf", "text/html; charset=utf-8"))
                                 c.Response.OutputStream.Write(b, 0, b.Length)
                                 c.Response.Close()
                             Loop

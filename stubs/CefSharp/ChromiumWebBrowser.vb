@@ -442,6 +442,8 @@ Namespace CefSharp.WinForms
                             If IsLoading Then SetLoading(False)
                             RunOnLoadScripts()
                             RequestPaint()
+                            ' Again once the page's own script has drawn.
+                            Task.Delay(1500).ContinueWith(Sub() RequestPaint())
                         End If
                     End If
                 Case "Runtime.executionContextCreated"

@@ -23,10 +23,13 @@ Namespace CefSharp.WinForms
             Return True
         End Function
 
+        ' Every scheme address in Url, its query included (a viewer's file=), in chromium's form or back.
         Friend Shared Function MapUrl(Url As String, ToChromium As Boolean) As String
-            Dim m = Regex.Match(If(Url, ""), If(ToChromium, "^([^:/]+)://([^/?#]+)(.*)", "^http://(.+)\.([^./]+)\.cefscheme(.*)"))
-            If Not m.Success OrElse Not Schemes.ContainsKey($"{m.Groups(1)}://{m.Groups(2)}") Then Return Url
-            Return If(ToChromium, $"http://{m.Groups(1)}.{m.Groups(2)}.cefscheme", $"{m.Groups(1)}://{m.Groups(2)}") & m.Groups(3).Value
+            For Each k In Schemes.Keys
+                Dim c = Regex.Replace(k, "^([^:]+)://(.+)$", "http://$1.$2.cefscheme")
+                Url = If(ToChromium, Url?.Replace(k, c), Url?.Replace(c, k))
+            Next
+            Return Url
         End Function
 
         Private Function SchemeFile(Url As String, Id As String) As Boolean
