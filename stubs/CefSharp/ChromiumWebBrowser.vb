@@ -238,6 +238,24 @@ Namespace CefSharp.WinForms
             RequestPaint()
         End Sub
 
+        ' The page has focus while the control has, as CEF gives it; headless chromium's own window
+        ' focus never changes, so the page is told.
+        Protected Overrides Sub OnGotFocus(e As EventArgs)
+            MyBase.OnGotFocus(e)
+            PageFocus(True)
+        End Sub
+
+        Protected Overrides Sub OnLostFocus(e As EventArgs)
+            MyBase.OnLostFocus(e)
+            PageFocus(False)
+        End Sub
+
+        Private Sub PageFocus(Value As Boolean)
+            If SessionId Is Nothing Then Return
+            Send("Emulation.setFocusEmulationEnabled", New With {.enabled = Value})
+            Send("Runtime.evaluate", New With {.expression = $"dispatchEvent(new FocusEvent('{If(Value, "focus", "blur")}'))"})
+        End Sub
+
         Protected Overrides Sub OnSizeChanged(e As EventArgs)
             MyBase.OnSizeChanged(e)
             SizePage()
