@@ -35,6 +35,7 @@ Public Class ViewTests
                 Assert.True(WaitFor(Function() Count(V) = "3\3"))
                 Key(V, Keys.F3)
                 Assert.True(WaitFor(Function() Count(V) = "1\3"))
+                V.Parent.Dispose() ' a shown bar left to Mono's finalizers can crash the exit
             End Sub)
     End Sub
 
@@ -52,6 +53,7 @@ Public Class ViewTests
                 Assert.Equal("0\0", Count(V))
                 V.HideSearch() : V.Find("CAT", True)
                 Assert.True(WaitFor(Function() Upd = "1\1"))
+                V.Parent.Dispose()
             End Sub)
     End Sub
 
@@ -75,11 +77,10 @@ Public Class ViewTests
                 Dim V = NewView(), Bar As New DownloadBar With {.DownloadFolder = IO.Path.GetTempFileName & "d"}, L As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
                 Dim Label = Function() Bar.Items("LblFile").Text
                 V.Parent.Controls.Add(Bar) : V.DownloadBar = Bar
-                Pages("/dl.txt") = "file body"
-                Load(V, Serve("/dl", "<a href=/dl.txt download=data.txt>"))
+                Load(V, Serve("/dl", "<a href=/dl download=data.txt>"))
                 V.ExecuteAsync("document.querySelector('a').click()")
                 Assert.True(WaitFor(Function() Label() = "data.txt saved"))
-                Assert.Equal("file body", IO.File.ReadAllText(Bar.DownloadFolder & "/data.txt"))
+                Assert.Equal(Pages("/dl"), IO.File.ReadAllText(Bar.DownloadFolder & "/data.txt"))
                 L.Start()
                 Task.Run(Sub() L.AcceptSocket.Send(Text.Encoding.ASCII.GetBytes($"HTTP/1.1 200 OK{vbLf}Content-Type: a/b{vbLf}Content-Disposition: attachment; filename=slow{vbLf}{vbLf}".PadRight(999))))
                 V.Navigate($"http://{L.LocalEndpoint}/")
@@ -87,7 +88,7 @@ Public Class ViewTests
                 Bar.Items("BtnCancel").PerformClick()
                 Assert.True(WaitFor(Function() Label() = "slow cancelled"))
                 Assert.False(IO.File.Exists(Bar.DownloadFolder & "/slow"))
-                L.Stop()
+                L.Stop() : V.Parent.Dispose()
             End Sub)
     End Sub
 
