@@ -12,9 +12,7 @@ Public Class CSDOMHost
         Dim Up, Down, Click, DblClick, Input, Change As Boolean
     End Structure
 
-    ''' <summary>
-    ''' The listeners the next page gets. A field, so a With block can assign its members.
-    ''' </summary>
+    ' The listeners the next page gets; a field, so a With block can assign its members.
     Friend ListenerArgs As Listeners
 
     Private Shared ReadOnly Script As String = New IO.StreamReader(GetType(CSDOMHost).Assembly.GetManifestResourceStream("DOM.js")).ReadToEnd
@@ -60,9 +58,7 @@ Public Class CSDOMHost
         Base.ExecuteAsync("document.documentElement.style.visibility=''")
     End Sub
 
-    ''' <summary>
-    ''' Hides the page until ApplyLayout, so a host's changes show at once.
-    ''' </summary>
+    ' Hides the page until ApplyLayout, so a host's changes show at once.
     Friend Sub DeferLayout()
         Base.ExecuteAsync("document.documentElement.style.visibility='hidden'")
     End Sub
@@ -96,9 +92,7 @@ Public Class CSDOMHost
         End If
     End Sub
 
-    ''' <summary>
-    ''' Called by the page script once it is bound.
-    ''' </summary>
+    ''' <summary>Called by the page script once it is bound.</summary>
     Public Sub Connect(IsMain As Boolean)
         If Not IsMain Then Return
         _IsDOMConnected = True
@@ -108,9 +102,7 @@ Public Class CSDOMHost
         End If
     End Sub
 
-    ''' <summary>
-    ''' Called by the page script with a page event. The host's answer goes back to the page.
-    ''' </summary>
+    ''' <summary>Called by the page script with a page event. The host's answer goes back to the page.</summary>
     Public Function PageEvent(EventName As String, Data As Object) As Object
         Base.RaiseDOMEventOnMain(EventName, Data)
         Return Data

@@ -1,6 +1,4 @@
-''' <summary>
-''' A frame's document: an element whose $0 is the document itself.
-''' </summary>
+''' <summary>A frame's document: an element whose $0 is the document itself.</summary>
 Public Class CSDocument : Inherits CSHTMLElement
 
     Friend Sub New(Window As CSWindow)

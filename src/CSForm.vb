@@ -1,6 +1,4 @@
-''' <summary>
-''' A form element.
-''' </summary>
+''' <summary>A form element.</summary>
 Public Class CSForm : Inherits CSHTMLElement
 
     Friend Sub New(Window As CSWindow, Id As Long)

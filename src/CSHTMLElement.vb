@@ -40,9 +40,7 @@ Public Class CSHTMLElement
         Return New Rectangle(r(0), r(1), r(2), r(3))
     End Function
 
-    ''' <summary>
-    ''' The page reports Type events of this element to DOMEventAsync, on the UI thread.
-    ''' </summary>
+    ''' <summary>The page reports Type events of this element to DOMEventAsync, on the UI thread.</summary>
     Public Sub AddEventHandler(Type As String)
         If Key = 0 Then Key = Threading.Interlocked.Increment(LastKey) : Window.Base.DOMHost.Handlers(Key) = Me
         Evaluate($"DOM.Listen({ElementId},'{Type}',{Key},true)")

@@ -27,9 +27,7 @@ Public Class CSInput : Inherits CSHTMLElement
         End Get
     End Property
 
-    ''' <summary>
-    ''' Setting the value raises the page's input event, as typing would.
-    ''' </summary>
+    ''' <summary>Setting the value raises the page's input event, as typing would.</summary>
     Public Property value As String
         Get
             Return Evaluate("$0.value")
@@ -45,9 +43,7 @@ Public Class CSInput : Inherits CSHTMLElement
         End Get
     End Property
 
-    ''' <summary>
-    ''' Types Text into the element, replacing its content unless Append.
-    ''' </summary>
+    ''' <summary>Types Text into the element, replacing its content unless Append.</summary>
     Public Sub InsertText(Text As String, Append As Boolean)
         Evaluate($"$0.focus();if(!{Append.ToString.ToLower})$0.select();document.execCommand('insertText',false,{DOMBase.JsString(Text)})")
     End Sub

@@ -1,6 +1,4 @@
-''' <summary>
-''' An input event (beforeinput).
-''' </summary>
+''' <summary>An input event (beforeinput).</summary>
 Public Class CSInputEvent : Inherits CSEvent
 
     Friend Sub New(View As DOMBase, RefName As String)

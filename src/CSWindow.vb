@@ -1,6 +1,4 @@
-''' <summary>
-''' A page's window, one per frame. Its document and elements evaluate in that frame.
-''' </summary>
+''' <summary>A page's window, one per frame. Its document and elements evaluate in that frame.</summary>
 Public Class CSWindow
 
     Friend ReadOnly Base As DOMBase

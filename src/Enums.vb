@@ -12,9 +12,7 @@ Public Module Enums
         Secure
     End Enum
 
-    ''' <summary>
-    ''' UseDefault lets the view show its own dialog. True or False answers the page at once.
-    ''' </summary>
+    ''' <summary>UseDefault lets the view show its own dialog. True or False answers the page at once.</summary>
     Public Enum ReturnStatus
         UseDefault
         [True]

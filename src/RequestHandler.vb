@@ -21,9 +21,7 @@ Friend Class RequestHandler
         Return Me
     End Function
 
-    ''' <summary>
-    ''' The main frame's request takes the method, headers and body of a pending ResHandler.
-    ''' </summary>
+    ''' <summary>The main frame's request takes the method, headers and body of a pending ResHandler.</summary>
     Private Function OnBeforeResourceLoad(chromiumWebBrowser As IWebBrowser, browser As IBrowser, frame As IFrame, request As IRequest, callback As IRequestCallback) As CefReturnValue Implements IResourceRequestHandler.OnBeforeResourceLoad
         Dim Base = Owner(chromiumWebBrowser), Cancel As Boolean
         If Base Is Nothing Then Return CefReturnValue.Cancel

@@ -1,6 +1,4 @@
-''' <summary>
-''' Event arguments. They travel ByRef to the handlers, so a handler's changes come back.
-''' </summary>
+''' <summary>Event arguments. They travel ByRef to the handlers, so a handler's changes come back.</summary>
 Public Module Structures
 
     Public Structure WindowLoadingArgs
@@ -60,10 +58,7 @@ Public Module Structures
         Public Rect As Rectangle
     End Structure
 
-    ''' <summary>
-    ''' A stored login. PassValue holds the password protected by SetPassword; read it with
-    ''' GetPassword.
-    ''' </summary>
+    ' A stored login; PassValue is set by SetPassword and read by GetPassword.
     Public Structure AutoFillItem
         Public Domain, UserName, UserValue, PassName, PassValue As String
     End Structure

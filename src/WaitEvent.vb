@@ -1,13 +1,7 @@
 ''' <summary>
-''' Waits on the UI thread for a signal from any thread while WinForms messages keep running.
+''' Waits on the UI thread for a signal from any thread while WinForms messages keep running. The
+''' signal is latched, so a reply that beats the Wait still releases it; setting TimeOut clears it.
 ''' </summary>
-''' <remarks>
-''' The signal is latched, so a Continue that comes before Wait begins still releases it: the
-''' callers send their request before they wait, and a quick reply may beat the Wait. Setting
-''' TimeOut clears the latch. FetchDataUrl and FetchText set it before they send, NavigateWait just
-''' after Navigate returns (a page cannot complete in that instant), so a signal left over from an
-''' earlier page load or a late reply cannot release the next wait at once. Wait clears it again.
-''' </remarks>
 Public Class WaitEvent
 
     Private ReadOnly Signal As New Threading.ManualResetEventSlim
@@ -28,7 +22,6 @@ Public Class WaitEvent
     Public Function Wait() As Boolean
         Dim sw = Stopwatch.StartNew
         Do
-            ' DoEvents runs the Invoke calls of other threads, one of which may call Continue.
             Application.DoEvents()
             If Signal.Wait(5) Then Signal.Reset() : Return True
         Loop While sw.ElapsedMilliseconds < _TimeOut
