@@ -184,7 +184,7 @@ Namespace CefSharp.WinForms
         Private ReadOnly Frames As New Concurrent.ConcurrentDictionary(Of String, Frame)
         Private ReadOnly HtmlFor As New Concurrent.ConcurrentDictionary(Of String, String)
         Private ReadOnly OnLoadScripts As New List(Of KeyValuePair(Of String, Boolean))
-        Private Title As String, Secure As Boolean, PaintPending As Integer
+        Private Title As String, PaintPending As Integer
 
         Public Sub New()
             Me.New("")
@@ -480,7 +480,6 @@ Namespace CefSharp.WinForms
                 Case "Network.responseReceived"
                     If P("type") = "Document" AndAlso Frames.TryGetValue(P("frameId"), f) Then
                         f.Status = P("response")("status")
-                        If f.IsMain Then Secure = P("response")("securityState") = "secure"
                     End If
                 Case "Fetch.requestPaused"
                     OnRequest(P)
