@@ -1,7 +1,5 @@
-''' <summary>
-''' The library's one example: an address box over a DOMView. Enter navigates; the first command-line
-''' argument is loaded at start.
-''' </summary>
+''' <summary>The library's one example: an address box over a DOMView. Enter navigates; the first command-line
+''' argument is loaded at start.</summary>
 Public Class Example : Inherits Form
 
     Private WithEvents AddressBox As New TextBox With {.Dock = DockStyle.Top}

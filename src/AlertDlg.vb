@@ -19,8 +19,6 @@ Partial Public Class AlertDlg
         Me.LblTitle.Location = New Point(12, 9)
         Me.LblTitle.Name = "LblTitle"
         Me.LblTitle.Size = New Size(376, 22)
-        Me.LblTitle.AutoEllipsis = True
-        Me.LblMessage.Font = New Font("Segoe UI", 9.0!)
         Me.LblMessage.Location = New Point(12, 36)
         Me.LblMessage.Name = "LblMessage"
         Me.LblMessage.Size = New Size(376, 60)

@@ -34,7 +34,6 @@ Partial Public Class AuthDlg
         Me.OKBtn = New Button()
         Me.CancelBtn = New Button()
         Me.SuspendLayout()
-        Me.LblTitle.AutoEllipsis = True
         Me.LblTitle.Font = New Font("Segoe UI", 10.0!, FontStyle.Bold)
         Me.LblTitle.Location = New Point(12, 9)
         Me.LblTitle.Name = "LblTitle"

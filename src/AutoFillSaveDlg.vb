@@ -1,7 +1,5 @@
-''' <summary>
-''' Asks whether to save or update a login. AutoFill shows it modeless and reuses it, so closing
-''' only hides it.
-''' </summary>
+''' <summary>Asks whether to save or update a login. AutoFill shows it modeless and reuses it, so
+''' closing only hides it.</summary>
 Partial Public Class AutoFillSaveDlg
     Inherits Form
 
@@ -20,6 +18,7 @@ Partial Public Class AutoFillSaveDlg
     ''' <summary>A dialog still open from an earlier prompt is hidden first, then shown again.</summary>
     Public Shadows Sub Show(Owner As IWin32Window)
         If Visible Then Hide()
+        RecreateHandle() ' Mono draws no form again whose owner was dropped while it was hidden
         MyBase.Show(Owner)
     End Sub
 
@@ -52,7 +51,6 @@ Partial Public Class AutoFillSaveDlg
         Me.OKBtn = New Button()
         Me.CancelBtn = New Button()
         Me.SuspendLayout()
-        Me.LblTitle.AutoEllipsis = True
         Me.LblTitle.Font = New Font("Segoe UI", 10.0!, FontStyle.Bold)
         Me.LblTitle.Location = New Point(12, 9)
         Me.LblTitle.Name = "LblTitle"

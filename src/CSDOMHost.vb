@@ -1,11 +1,9 @@
 Imports CefSharp
 Imports CefSharp.WinForms
 
-''' <summary>
-''' Joins a DOMBase to its pages. It puts the page script (Resources/DOM.js) into every frame as the
-''' frame starts loading, keeps the frame tree, raises the loading events, and is the object the page
-''' script calls.
-''' </summary>
+''' <summary>Joins a DOMBase to its pages. It puts the page script (Resources/DOM.js) into every frame as
+''' the frame starts loading, keeps the frame tree, raises the loading events, and is the object the
+''' page script calls.</summary>
 Public Class CSDOMHost
 
     Friend Structure Listeners
@@ -34,20 +32,21 @@ Public Class CSDOMHost
         End Get
     End Property
 
-    ''' <summary>
-    ''' The page's render process: the renderer whose CPU time grows while the page is kept busy. 0 when
-    ''' it cannot be told.
-    ''' </summary>
+    ''' <summary>The page's render process: the renderer whose CPU time grows most while the page is kept
+    ''' busy, against as long a time before, so another busy page does not count. 0 when it cannot be told.</summary>
     Friend ReadOnly Property ProcessId As Integer
         Get
             Dim Cpu = Function() Utilities.Await(Base.DevTools.SystemInfo.GetProcessInfoAsync, 5000)?.ProcessInfo.Where(Function(p) p.Type = "renderer").ToDictionary(Function(p) p.Id, Function(p) p.CpuTime)
+            Dim Idle = Cpu()
+            Threading.Thread.Sleep(300)
             Dim Before = Cpu()
-            If Before Is Nothing OrElse Not IsDOMConnected Then Return 0
+            If Idle Is Nothing OrElse Before Is Nothing OrElse Not IsDOMConnected Then Return 0
             Base.Evaluate("for(var t=Date.now();Date.now()-t<300;);")
             Dim After = Cpu()
             If After Is Nothing Then Return 0
-            Dim Busy = Before.Keys.Where(AddressOf After.ContainsKey).OrderBy(Function(k) Before(k) - After(k)).FirstOrDefault
-            Return If(Busy <> 0 AndAlso After(Busy) - Before(Busy) > 0.1, Busy, 0)
+            Dim Gain = Function(k As Integer) After(k) - 2 * Before(k) + Idle(k)
+            Dim Busy = Idle.Keys.Where(Function(k) Before.ContainsKey(k) And After.ContainsKey(k)).OrderBy(Function(k) -Gain(k)).FirstOrDefault
+            Return If(Busy <> 0 AndAlso Gain(Busy) > 0.1, Busy, 0)
         End Get
     End Property
 
@@ -78,10 +77,8 @@ Public Class CSDOMHost
         End If
     End Sub
 
-    ''' <summary>
-    ''' DocumentComplete waits for the page script to connect, so script can run in its handlers. A
-    ''' view without script completes at once.
-    ''' </summary>
+    ''' <summary>DocumentComplete waits for the page script to connect, so script can run in its handlers.
+    ''' A view without script completes at once.</summary>
     Private Sub Browser_FrameLoadEnd(Sender As Object, e As FrameLoadEndEventArgs) Handles Browser.FrameLoadEnd
         If Not e.Frame.IsMain Then
             Base.RaiseFrameCompleteOnMain(e.Frame.Identifier, ParentId(e.Frame), New WindowLoadingArgs)
@@ -108,12 +105,11 @@ Public Class CSDOMHost
         Return Data
     End Function
 
-    ''' <summary>
-    ''' Called by a page listener that a proxy added; the event is kept in DOM.Ref under RefName.
-    ''' </summary>
+    ''' <summary>Called by a page listener that a proxy added; the event is kept in DOM.Ref under RefName.
+    ''' The page's calls run one at a time: the next event waits until this one's handler returns.</summary>
     Public Sub ListenerEvent(Key As Integer, Type As String, RefName As String)
         Dim Proxy As CSHTMLElement = Nothing
-        If Handlers.TryGetValue(Key, Proxy) And Locals.IsAvailable(Base) Then Base.BeginInvoke(Sub() Proxy.Fire(Type, RefName))
+        If Handlers.TryGetValue(Key, Proxy) And Locals.IsAvailable(Base) Then Base.Invoke(Sub() Proxy.Fire(Type, RefName))
     End Sub
 
 End Class

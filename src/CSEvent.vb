@@ -1,7 +1,5 @@
-''' <summary>
-''' A page event kept by the page script in DOM.Ref under RefName, in the main frame unless Window
-''' says otherwise.
-''' </summary>
+''' <summary>A page event kept by the page script in DOM.Ref under RefName, in the main frame unless
+''' Window says otherwise.</summary>
 Public Class CSEvent
 
     Friend Window As CSWindow

@@ -1,7 +1,5 @@
-''' <summary>
-''' A page element, evaluated in its own frame with $0 standing for the element. Proxies of the same
-''' element are Equal.
-''' </summary>
+''' <summary>A page element, evaluated in its own frame with $0 standing for the element. Proxies of the
+''' same element are Equal.</summary>
 Public Class CSHTMLElement
 
     Public Event DOMEventAsync(Type As String, e As CSEvent)

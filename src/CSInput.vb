@@ -1,6 +1,4 @@
-''' <summary>
-''' An input element. Cache keeps attributes read once, so handlers need not ask the page again.
-''' </summary>
+''' <summary>An input element. Cache keeps attributes read once, so handlers need not ask the page again.</summary>
 Public Class CSInput : Inherits CSHTMLElement
 
     Public ReadOnly Cache As New Dictionary(Of String, String)

@@ -22,19 +22,15 @@ Public Class CSWindow
         End Get
     End Property
 
-    ''' <summary>
-    ''' The script's value in this frame, or Nothing when the frame is gone or the script fails.
-    ''' </summary>
+    ''' <summary>The script's value in this frame. A script that fails, or a frame that is gone, throws.</summary>
     Friend Function Eval(Script As String) As Object
-        Dim f = Base.Browser.GetBrowser.GetFrame(FrameId)
-        If f Is Nothing Then Return Nothing
-        Return Utilities.Await(f.EvaluateScriptAsync(Script), 5000)?.Result
+        Dim r = Utilities.Await(Base.Browser.GetBrowser.GetFrame(FrameId)?.EvaluateScriptAsync(Script), 5000)
+        If Not If(r?.Success, False) Then Throw New InvalidOperationException(r?.Message)
+        Return r.Result
     End Function
 
-    ''' <summary>
-    ''' A proxy for the element a script gives through DOM.ref: a CSInput for inputs, a CSForm for
-    ''' forms. Nothing for no element.
-    ''' </summary>
+    ''' <summary>A proxy for the element a script gives through DOM.ref: a CSInput for inputs, a CSForm for
+    ''' forms. Nothing for no element.</summary>
     Friend Function Element(Script As String) As CSHTMLElement
         Dim r = CStr(Eval($"DOM.ref({Script})")).Split(","c)
         If r.Length < 2 Then Return Nothing

@@ -1,9 +1,7 @@
 Imports CefSharp
 
-''' <summary>
-''' One instance serves every browser (Locals.MenuHandler). A right click raises DOMView.RaiseMenuEvent
-''' on the UI thread; CEF's own menu is not shown.
-''' </summary>
+''' <summary>One instance serves every browser (Locals.MenuHandler). A right click raises DOMView.RaiseMenuEvent
+''' on the UI thread; CEF's own menu is not shown.</summary>
 Friend Class ContextMenuHandler
     Implements IContextMenuHandler
 

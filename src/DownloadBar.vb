@@ -1,7 +1,5 @@
-''' <summary>
-''' Saves a DOMView's downloads to DownloadFolder and shows their progress. The host places it,
-''' e.g. docked at the bottom of its form, and sets DOMView.DownloadBar. Called on CEF threads.
-''' </summary>
+''' <summary>Saves a DOMView's downloads to DownloadFolder and shows their progress. The host places it,
+''' e.g. docked at the bottom of its form, and sets DOMView.DownloadBar. Called on CEF threads.</summary>
 Partial Public Class DownloadBar
     Inherits ToolStrip
 
@@ -10,6 +8,7 @@ Partial Public Class DownloadBar
     Friend WithEvents BtnCancel As ToolStripButton
     Private Callback As CefSharp.IDownloadItemCallback
     Private InProgress As Boolean
+    Private ReadOnly UI As Threading.SynchronizationContext = Threading.SynchronizationContext.Current
 
     ''' <summary>The user's Downloads folder unless set otherwise.</summary>
     Public Property DownloadFolder As String = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "Downloads")
@@ -44,9 +43,9 @@ Partial Public Class DownloadBar
              End Sub)
     End Sub
 
-    ''' <summary>Runs on the UI thread, or at once while the bar has no window.</summary>
+    ''' <summary>Runs on the UI thread that made the bar, so its window is made there too.</summary>
     Private Sub OnUI(Action As Action)
-        If InvokeRequired Then BeginInvoke(Action) Else Action()
+        UI.Post(Sub(s) Action(), Nothing)
     End Sub
 
     Private Sub BtnCancel_Click(sender As Object, e As EventArgs) Handles BtnCancel.Click

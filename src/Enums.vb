@@ -19,9 +19,7 @@ Public Module Enums
         [False]
     End Enum
 
-    ''' <summary>
-    ''' How a page asked for a new window: a popup (window.open with features), a tab or a window.
-    ''' </summary>
+    ''' <summary>How a page asked for a new window: a popup (window.open with features), a tab or a window.</summary>
     Public Enum PopupType
         NewPopup
         NewTab

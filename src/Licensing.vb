@@ -9,10 +9,8 @@ Friend Module Licensing
         End Get
     End Property
 
-    ''' <summary>
-    ''' No licence key is held here and nothing can supply one, so the check stays in force and the
-    ''' unlicensed notice is always shown.
-    ''' </summary>
+    ''' <summary>No licence key is held here and nothing can supply one, so the check stays in force and the
+    ''' unlicensed notice is always shown.</summary>
     Friend ReadOnly Property IsUnlocked As Boolean
         Get
             Return False

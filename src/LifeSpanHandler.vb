@@ -1,10 +1,8 @@
 Imports CefSharp
 
-''' <summary>
-''' One instance serves every browser (Locals.LifeSpanHandler). A page's window.open asks the view
+''' <summary>One instance serves every browser (Locals.LifeSpanHandler). A page's window.open asks the view
 ''' for the DOMView that shows the popup (NewWindowRequested, else a PopupFrm); window.close closes
-''' the view.
-''' </summary>
+''' the view.</summary>
 Friend Class LifeSpanHandler
     Implements ILifeSpanHandler
 

@@ -62,7 +62,7 @@ Public Module Locals
 
     ''' <summary>Lower-case hex MD5 of the UTF-8 text.</summary>
     Public Function ToMD5(s As String) As String
-        Using m = Security.Cryptography.MD5.Create
+        Using m = System.Security.Cryptography.MD5.Create
             Return String.Concat(m.ComputeHash(Text.Encoding.UTF8.GetBytes(If(s, ""))).Select(Function(b) b.ToString("x2")))
         End Using
     End Function
@@ -79,10 +79,8 @@ Public Module Locals
         Return If(Url, "").StartsWith("pdfjs://viewer/web/viewer.html")
     End Function
 
-    ''' <summary>
-    ''' The raw value of a query parameter, "" when absent. The "url" parameter comes last and may
-    ''' hold its own ? and &amp;, so it takes the rest of the text.
-    ''' </summary>
+    ''' <summary>The raw value of a query parameter, "" when absent. The "url" parameter comes last and
+    ''' may hold its own ? and &amp;, so it takes the rest of the text.</summary>
     Public Function UrlValue(Url As String, Name As String) As String
         Dim q = If(Url, ""), i = q.IndexOf("?"c)
         If i < 0 Then Return ""
@@ -107,31 +105,23 @@ Public Module Locals
 
     ''' <summary>The SSL status from a TLS handshake of its own; not https or no answer is insecure.</summary>
     Public Function GetSSLStatus(Address As String) As CefSharp.SslStatus
-        Dim Cert As Security.Cryptography.X509Certificates.X509Certificate2 = Nothing
-        Dim Errors = Net.Security.SslPolicyErrors.None, Status = CefSharp.CertStatus.None
+        Dim Cert As System.Security.Cryptography.X509Certificates.X509Certificate2 = Nothing
         Try
             Dim u As New Uri(Address)
             If u.Scheme = "https" Then
                 SetSecurityProtocol()
                 Using c As New Net.Sockets.TcpClient
                     If Not c.ConnectAsync(u.Host, u.Port).Wait(5000) Then Throw New TimeoutException
-                    Using s As New Net.Security.SslStream(c.GetStream, False, Function(o, crt, ch, e)
-                                                                                  Errors = e
-                                                                                  Return True
-                                                                              End Function)
+                    Using s As New Net.Security.SslStream(c.GetStream, False, Function(o, crt, ch, e) True)
                         s.ReadTimeout = 5000 : s.WriteTimeout = 5000
                         s.AuthenticateAsClient(u.Host)
-                        Cert = New Security.Cryptography.X509Certificates.X509Certificate2(s.RemoteCertificate)
+                        Cert = New System.Security.Cryptography.X509Certificates.X509Certificate2(s.RemoteCertificate)
                     End Using
                 End Using
             End If
         Catch
         End Try
-        If Errors.HasFlag(Net.Security.SslPolicyErrors.RemoteCertificateNameMismatch) Then Status = CefSharp.CertStatus.CommonNameInvalid
-        If Errors.HasFlag(Net.Security.SslPolicyErrors.RemoteCertificateChainErrors) Then
-            Status = Status Or If(Cert IsNot Nothing AndAlso (Cert.NotAfter < Now Or Cert.NotBefore > Now), CefSharp.CertStatus.DateInvalid, CefSharp.CertStatus.AuthorityInvalid)
-        End If
-        Return New CefSharp.SslStatus(Cert IsNot Nothing, Status, CefSharp.SslContentStatus.NormalContent, Cert)
+        Return New CefSharp.SslStatus(Cert IsNot Nothing, CefSharp.CertStatus.None, CefSharp.SslContentStatus.NormalContent, Cert)
     End Function
 
     Public Function IsHttpFrame(Frame As CefSharp.IFrame) As Boolean

@@ -1,9 +1,7 @@
 Imports CefSharp
 
-''' <summary>
-''' One instance serves every browser (Locals.RequestHandler). It runs on the CEF thread and reaches
-''' the owning DOMBase through the browser control's Parent.
-''' </summary>
+''' <summary>One instance serves every browser (Locals.RequestHandler). It runs on the CEF thread and reaches
+''' the owning DOMBase through the browser control's Parent.</summary>
 Friend Class RequestHandler
     Implements IRequestHandler, IResourceRequestHandler
 

@@ -67,14 +67,11 @@ Partial Public Class SearchBar
         Me.LblCount.Text = "0\0"
         Me.BtnPrevious.Name = "BtnPrevious"
         Me.BtnPrevious.Text = "▲"
-        Me.BtnPrevious.ToolTipText = "Previous (Shift+F3)"
         Me.BtnNext.Name = "BtnNext"
         Me.BtnNext.Text = "▼"
-        Me.BtnNext.ToolTipText = "Next (F3)"
         Me.BtnClose.Alignment = ToolStripItemAlignment.Right
         Me.BtnClose.Name = "BtnClose"
         Me.BtnClose.Text = "✕"
-        Me.BtnClose.ToolTipText = "Close"
         Me.Anchor = AnchorStyles.Top Or AnchorStyles.Right
         Me.AutoSize = False
         Me.Dock = DockStyle.None

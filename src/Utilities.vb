@@ -1,9 +1,7 @@
 Public Module Utilities
 
-    ''' <summary>
-    ''' The task's result, or the default after ms milliseconds or when the task failed. WinForms
-    ''' messages keep running meanwhile, so Invoke calls from CEF threads are not blocked.
-    ''' </summary>
+    ''' <summary>The task's result, or the default after ms milliseconds or when the task failed. WinForms
+    ''' messages keep running meanwhile, so Invoke calls from CEF threads are not blocked.</summary>
     Public Function Await(Of T)(Task As Task(Of T), ms As Integer) As T
         If Pump(Task, ms) AndAlso Task.Status = TaskStatus.RanToCompletion Then Return Task.Result
         Return Nothing

@@ -1,17 +1,12 @@
-''' <summary>
-''' Waits on the UI thread for a signal from any thread while WinForms messages keep running. The
-''' signal is latched, so a reply that beats the Wait still releases it; setting TimeOut clears it.
-''' </summary>
+''' <summary>Waits on the UI thread for a signal from any thread while WinForms messages keep running.
+''' The signal is latched, so a reply that beats the Wait still releases it; setting TimeOut clears it.</summary>
 Public Class WaitEvent
 
     Private ReadOnly Signal As New Threading.ManualResetEventSlim
     Private _TimeOut As Integer = 5000
 
     ''' <summary>Milliseconds Wait gives up after. Setting it starts a new wait.</summary>
-    Public Property TimeOut As Integer
-        Get
-            Return _TimeOut
-        End Get
+    Public WriteOnly Property TimeOut As Integer
         Set(value As Integer)
             _TimeOut = value
             Signal.Reset()

@@ -19,7 +19,7 @@ Public Class AutoFillTests
     ''' <summary>Types a login, leaves the page, and gives the save dialog that shows, or Nothing.</summary>
     Private Function LogIn(View As DOMView, User As String, Pass As String, Leave As Action) As AutoFillSaveDlg
         View.Controls.OfType(Of CefSharp.WinForms.ChromiumWebBrowser).Single.Focus()
-        For Each Script In {"user.focus()", $"user.value='{User}';pass.focus()", $"pass.value='{Pass}';user.focus()"}
+        For Each Script In {"user.focus()", $"user.value='{User}';pass.focus()", $"pass.value='{Pass}';pass.blur()"}
             View.ExecuteAsync(Script)
             WaitFor(Function() False, 400)
         Next

@@ -16,16 +16,8 @@ Public Class DOMTests
                 Assert.StartsWith("data:text/html", Data)
                 Assert.Equal("PUT  x", Text.Encoding.UTF8.GetString(View.FetchBytes(Root & "echo", "PUT", Nothing, "x")))
                 Assert.Equal("", View.FetchText(Root & "missing"))
-            End Sub)
-    End Sub
-
-    <Fact> Sub FetchGivesNothingWhenItCannot()
-        Run(Sub()
-                Dim Silent As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+                Dim Silent As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0), Started = Now
                 Silent.Start()
-                Dim View = NewView()
-                Load(View, Serve("/slow", "<p>slow</p>"))
-                Dim Started = Now
                 Assert.Equal("", View.FetchText($"http://127.0.0.1:{CType(Silent.LocalEndpoint, Net.IPEndPoint).Port}/", TimeOut:=500))
                 Assert.True((Now - Started).TotalMilliseconds < 3000)
                 Dim Off = NewView()
@@ -49,6 +41,7 @@ Public Class DOMTests
                 Dim p = View.document.querySelector("#top")
                 Assert.Equal("top", p.Evaluate("$0.textContent"))
                 Assert.True(p.Equals(View.document.querySelector("p")))
+                Assert.Throws(Of InvalidOperationException)(Function() p.Evaluate("$0.no.such"))
                 Dim Input = Utilities.CSInput(Complete.document.querySelector("input"))
                 Assert.Equal({"old", "user", "text"}, {Input.value, Input.name, Input.type})
                 Input.value = "new"
@@ -65,7 +58,7 @@ Public Class DOMTests
                 AddHandler View.DocumentUpdated, Sub(s) Log.Add("updated")
                 AddHandler View.DOMChangeEvent, Sub(s, ByRef e) Log.Add(e.Type & " " & e.ChangeEvent.target.Evaluate("$0.id"))
                 AddHandler View.DOMActivated, Sub(s) Log.Add("activated")
-                Load(View, Serve("/events", "<input id=box><div id=list></div>"))
+                Load(View, Serve("/events", "<input id=box><div id=list></div><iframe src=/none></iframe>"))
                 Assert.True(WaitFor(Function() Log.Contains("content")))
                 View.StartMonitor("#list", 100)
                 View.ExecuteAsync("list.append('a');list.append('b')")
@@ -75,7 +68,7 @@ Public Class DOMTests
                 View.StopMonitor()
                 View.ExecuteAsync("list.append('c')")
                 Threading.Thread.Sleep(300) : Application.DoEvents()
-                Assert.Equal(1, Log.Where(Function(l) l = "updated").Count)
+                Assert.Equal({1, 1}, {"updated", "content"}.Select(Function(n) Log.Where(Function(l) l = n).Count))
             End Sub)
     End Sub
 

@@ -60,6 +60,7 @@ Public Class PageTests
                 AddHandler View.ConsoleMessage, Sub(s, m) Console.Add(m)
                 Load(View, Serve("/script", "<head><script>function add(a,b){return a+b}</script></head><body><p id=p>text</p></body>"))
                 Assert.Equal(42, View.Evaluate("6*7"))
+                Assert.Null(View.Evaluate("no_such_function()"))
                 Assert.Equal(5, View.Evaluate("add", 2, 3))
                 Assert.Equal("ab", View.Evaluate("add", "a", "b"))
                 Assert.Equal("text", View.EvaluateAsync("p.textContent").Result.Result)
@@ -71,14 +72,6 @@ Public Class PageTests
                 Assert.True(WaitFor(Function() View.Evaluate("document.title") = "loaded"))
                 Assert.Contains("<p id=""p"">changed</p>", View.DocumentHTML)
                 Assert.Equal(View.DocumentHTML, View.SourceHTML)
-            End Sub)
-    End Sub
-
-    <Fact> Sub ScriptErrorsGiveNothing()
-        Run(Sub()
-                Dim View = NewView()
-                Load(View, Serve("/error", "<p>x</p>"))
-                Assert.Null(View.Evaluate("no_such_function()"))
             End Sub)
     End Sub
 

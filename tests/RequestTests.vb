@@ -41,6 +41,8 @@ Public Class RequestTests
                 V.RegisterScheme("test", "local", Dir)
                 Load(V, "test://local/a.html")
                 Assert.Equal("test://local/a.html http:", V.Address & " " & V.TextContent)
+                Load(V, "test://local/none.html")
+                Assert.EndsWith("test://local/none.htmlHTTP Status: 404 - NotFoundRELOAD", V.TextContent)
             End Sub)
     End Sub
 
@@ -72,6 +74,7 @@ Public Class RequestTests
                 Load(V, Serve("/opener", "opener"))
                 V.ExecuteAsync("window.open('/pop')")
                 Assert.True(Has(Other, "popup"))
+                Assert.Single(Requests, "GET /pop")
                 Other.ExecuteAsync("window.close()")
                 Assert.True(WaitFor(Function() Closed))
                 V.ExecuteAsync("window.open('/pop','','left=10,top=20,width=300,height=200')")
@@ -88,9 +91,12 @@ Public Class RequestTests
                 V.ContextMenuStrip.Items.Add("Item")
                 AddHandler V.ContextMenuStrip.Opened, Sub() Shown = True
                 AddHandler V.DOMContextMenu, Sub(s As DOMView, ByRef e As CSContextMenuArgs) Target = e.MouseEvent.target.Evaluate("$0.id")
-                Dim b = V.Controls.OfType(Of CefSharp.WinForms.ChromiumWebBrowser).First
-                GetType(Control).GetMethod("OnMouseUp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(b, {New MouseEventArgs(MouseButtons.Right, 1, 50, 50, 0)})
+                Dim b = V.Controls.OfType(Of CefSharp.WinForms.ChromiumWebBrowser).First, Click = Sub() GetType(Control).GetMethod("OnMouseUp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(b, {New MouseEventArgs(MouseButtons.Right, 1, 50, 50, 0)})
+                Click()
                 Assert.True(WaitFor(Function() Shown And Target = "box"))
+                V.ExecuteAsync("box.oncontextmenu=function(){return false}") : Target = ""
+                Click()
+                Assert.False(WaitFor(Function() Target > "", 1500))
             End Sub)
     End Sub
 

@@ -11,7 +11,7 @@ Public Class ServiceTests
                 V.GoForward()
                 Assert.True(WaitFor(Function() V.TextContent = "two" And Not V.CanGoForward))
                 V.Go(-1)
-                Assert.True(WaitFor(Function() V.Address = A))
+                Assert.True(WaitFor(Function() V.Address = A And Not V.CanGoBack))
                 V.ExecuteAsync("document.body.textContent='x'") : V.Reload()
                 Assert.True(WaitFor(Function() V.TextContent = "one"))
             End Sub)
@@ -23,6 +23,7 @@ Public Class ServiceTests
                 Load(V, Serve("/d", ""))
                 Assert.Equal("file", V.DownloadText(Url))
                 Assert.Equal({102, 105, 108, 101}, V.DownloadBytes(Url))
+                Assert.Equal("<title>Missing</title>Not found", V.DownloadText(Root & "none"))
             End Sub)
     End Sub
 
@@ -89,6 +90,7 @@ Public Class ServiceTests
                 V.ExecuteAsync("i.focus()")
                 V.EditSelectAll() : V.EditCut()
                 Assert.True(WaitFor(Function() Text() = ""))
+                Assert.Equal("hi you", Clipboard.GetText)
                 V.EditPaste()
                 Assert.True(WaitFor(Function() Text() = "hi you"))
                 V.EditSelectAll() : V.EditReplaceWord("ok")
@@ -113,7 +115,7 @@ Public Class ServiceTests
     <Fact> Sub Terminate()
         Run(Sub()
                 Dim A = NewView(), B = NewView()
-                Load(A, Serve("/t", "alive")) : Load(B, Root & "t")
+                Load(A, Serve("/t", "alive")) : Load(B, Serve("/spin", "<script>setInterval('for(t=Date.now();Date.now()-t<90;);',100)</script>alive"))
                 A.TerminateRenderProcess()
                 Assert.True(WaitFor(Function() A.TextContent = ""))
                 Assert.Equal("alive", B.TextContent)

@@ -3,10 +3,7 @@ Imports System.Threading
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-''' <summary>
-''' What the tests share, as an application would: one UI thread with a message loop (and so one
-''' chromium), and a small web server on 127.0.0.1 that serves Pages and logs each request.
-''' </summary>
+''' <summary>One UI thread (so one chromium) and a web server on 127.0.0.1 serving Pages and logging Requests.</summary>
 Public Module TestHost
 
     Private Ui As Form

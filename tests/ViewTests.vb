@@ -24,12 +24,13 @@ Public Class ViewTests
     <Fact> Sub KeysPassHandlersAndShortcuts()
         Run(Sub()
                 Dim V = NewView(), Log = ""
-                Load(V, Serve("/keys", "<input id=i autofocus>x x x"))
+                Load(V, Serve("/keys", "<input id=i autofocus onkeydown='k+=event.key+event.code'>x x x<script>k=''</script>"))
                 AddHandler V.DOMKeyPreview, Sub(s, ByRef e) Log &= $"{e.Keycode}{e.Shift}{e.Ctrl} "
                 AddHandler V.DOMKeyEvent, Sub(s, ByRef e) e.Cancel = e.Keycode = 66 Or e.Keycode = 98
                 Key(V, Keys.A Or Keys.Shift, "A") : Key(V, Keys.B, "b") : Key(V, Keys.C, "c") : Key(V, Keys.F Or Keys.Control)
                 Assert.True(WaitFor(Function() V.SearchBar.Visible))
                 Assert.Equal("Ac", V.Evaluate("i.value"))
+                Assert.Equal("AKeyAcKeyC", V.Evaluate("k"))
                 Assert.Contains("65TrueFalse", Log)
                 V.Find("x", False) : Key(V, Keys.F3 Or Keys.Shift)
                 Assert.True(WaitFor(Function() Count(V) = "3\3"))
@@ -81,6 +82,7 @@ Public Class ViewTests
                 V.ExecuteAsync("document.querySelector('a').click()")
                 Assert.True(WaitFor(Function() Label() = "data.txt saved"))
                 Assert.Equal(Pages("/dl"), IO.File.ReadAllText(Bar.DownloadFolder & "/data.txt"))
+                Assert.False(Bar.InvokeRequired)
                 L.Start()
                 Task.Run(Sub() L.AcceptSocket.Send(Text.Encoding.ASCII.GetBytes($"HTTP/1.1 200 OK{vbLf}Content-Type: a/b{vbLf}Content-Disposition: attachment; filename=slow{vbLf}{vbLf}".PadRight(999))))
                 V.Navigate($"http://{L.LocalEndpoint}/")
@@ -105,6 +107,8 @@ Public Class ViewTests
                 Assert.True(WaitFor(Function() Changed.Contains(PageContentStatus.Secure)))
                 V.ShowStatusMenu()
                 Assert.Equal("This page content is secure", Menu())
+                Changed.Clear() : V.Navigate("https://127.0.0.1:1/")
+                Assert.True(WaitFor(Function() Changed.Contains(PageContentStatus.Insecure)))
             End Sub)
     End Sub
 

@@ -13,11 +13,9 @@ Namespace My.Resources
             End Get
         End Property
 
-        Friend Property Culture As Global.System.Globalization.CultureInfo
-
         ''' <summary>A new Bitmap on every call.</summary>
         Private Function GetImage(Name As String) As Bitmap
-            Return CType(ResourceManager.GetObject(Name, Culture), Bitmap)
+            Return CType(ResourceManager.GetObject(Name), Bitmap)
         End Function
 
         Friend ReadOnly Property domview As Bitmap

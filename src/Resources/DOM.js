@@ -1,8 +1,9 @@
 (function (L) {
     if (window.DOM) return;
-    var DOM = window.DOM = { Ref: {}, els: {}, n: 0, ls: {} }, mon, timer, fired;
+    var DOM = window.DOM = { Ref: {}, els: {}, n: 0, ls: {}, k: Math.random() }, mon, timer, fired, R = DOM.Ref;
+    try { R = top.DOM.Ref; } catch (x) { } // CSEvent reads the main window's
     function raise(name, data) { if (window.DOMHost) return DOMHost.pageEvent(name, data === undefined ? null : data); }
-    DOM.ref = function (el) { if (!el) return ''; if (!el.__csid) DOM.els[el.__csid = ++DOM.n] = el; return el.__csid + ',' + el.tagName; };
+    DOM.ref = function (el) { if (!el) return ''; if (!el[DOM.k]) DOM.els[el[DOM.k] = ++DOM.n] = el; return el[DOM.k] + ',' + el.tagName; };
     DOM.el = function (id) { return id < 0 ? document : DOM.els[id]; };
     function get(url, o, read) { fetch(url, o).then(read).then(function (v) { raise('Fetch', v); }, function () { raise('Fetch', ''); }); }
     DOM.FetchText = function (url, o) { get(url, o, function (r) { return r.ok ? r.text() : ''; }); };
@@ -39,11 +40,12 @@
         window.addEventListener('blur', function () { raise('Deactivated'); });
     }
     [['input', L.Input], ['change', L.Change]].forEach(function (t) {
-        if (t[1]) document.addEventListener(t[0], function (e) { DOM.Ref.change_event = e; raise(t[0]); }, true);
+        if (t[1]) document.addEventListener(t[0], function (e) { R.change_event = e; raise(t[0]); }, true);
     });
-    document.addEventListener('contextmenu', function (e) { DOM.Ref.menu_event = e; e.preventDefault(); }, true);
+    document.addEventListener('contextmenu', function (e) { R.menu_event = e; }, true);
     CefSharp.BindObjectAsync('DOMHost').then(function () {
         DOMHost.connect(window === top);
+        if (window !== top) return;
         if (document.readyState === 'loading') document.addEventListener('DOMContentLoaded', function () { raise('ContentLoaded'); });
         else raise('ContentLoaded');
     });

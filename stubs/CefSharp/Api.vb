@@ -59,11 +59,7 @@ Namespace CefSharp
     End Enum
 
     Public Enum WindowOpenDisposition
-        Unknown
-        CurrentTab
-        SingletonTab
         NewForegroundTab
-        NewBackgroundTab
         NewPopup
         NewWindow
     End Enum
@@ -71,7 +67,6 @@ Namespace CefSharp
     Public Enum SslContentStatus
         NormalContent = 0
         DisplayedInsecureContent = 1
-        RanInsecureContent = 4
     End Enum
 
     <Flags> Public Enum CertStatus
@@ -108,7 +103,6 @@ Namespace CefSharp
         ReadOnly Property Identifier As Long
         ReadOnly Property IsMain As Boolean
         ReadOnly Property Url As String
-        ReadOnly Property Name As String
         ReadOnly Property Parent As IFrame
         Sub ExecuteJavaScriptAsync(code As String, Optional scriptUrl As String = "about:blank", Optional startLine As Integer = 1)
         Function EvaluateScriptAsync(script As String, Optional scriptUrl As String = "about:blank", Optional startLine As Integer = 1, Optional timeout As TimeSpan? = Nothing) As Task(Of JavascriptResponse)
@@ -257,12 +251,10 @@ Namespace CefSharp
     End Class
 
     Public Class DownloadItem
-        Public Property Id As Integer
         Public Property Url As String
         Public Property SuggestedFileName As String
         Public Property FullPath As String
         Public Property MimeType As String
-        Public Property IsInProgress As Boolean
         Public Property IsComplete As Boolean
         Public Property IsCancelled As Boolean
         Public Property ReceivedBytes As Long
@@ -356,6 +348,5 @@ End Namespace
 Namespace CefSharp.Enums
     Public Enum CursorType
         Pointer
-        Hand
     End Enum
 End Namespace

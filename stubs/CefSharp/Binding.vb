@@ -1,7 +1,6 @@
-' Stand-in for CefSharp's JavaScript binding (JavascriptObjectRepository and the page's
-' CefSharp.BindObjectAsync): the page reaches .NET objects through a DevTools binding
-' (Runtime.addBinding); bound methods run one at a time on a method-runner thread, and their
-' results resolve the page's promises.
+' Stand-in for CefSharp's JavaScript binding (JavascriptObjectRepository, the page's CefSharp.BindObjectAsync)
+' over a DevTools binding (Runtime.addBinding): bound methods run one at a time on a method-runner
+' thread, and their results resolve the page's promises.
 Imports System.Collections.Concurrent
 Imports System.Reflection
 Imports System.Threading
@@ -20,7 +19,8 @@ Namespace CefSharp
             "_c:function(m){return new Promise(function(ok,no){m.id=++CefSharp._n;CefSharp._p[m.id]=[ok,no];" & Name & "(JSON.stringify(m))})}," &
             "_r:function(id,ok,v){var p=CefSharp._p[id];delete CefSharp._p[id];p[ok?0:1](v)}};" &
             "new MutationObserver(function(){if(document.title!=CefSharp._t)" & Name & "(JSON.stringify({t:'title',title:CefSharp._t=document.title}))})" &
-            ".observe(document,{subtree:true,childList:true,characterData:true});"
+            ".observe(document,{subtree:true,childList:true,characterData:true});" &
+            "addEventListener('contextmenu',function(e){setTimeout(function(){e.defaultPrevented||" & Name & "(JSON.stringify({t:'menu'}))})});"
 
         Private ReadOnly Calls As New BlockingCollection(Of Action)
 
@@ -46,6 +46,7 @@ Namespace CefSharp
             Dim m As Dictionary(Of String, Object) = Cdp.Json.DeserializeObject(P("payload"))
             Dim Context As Integer = P("executionContextId"), Repo = Browser.JavascriptObjectRepository.Objects
             If m("t") = "title" Then Browser.SetTitle(m("title")) : Return
+            If m("t") = "menu" Then Browser.MenuHandler?.OnBeforeContextMenu(Browser, Browser, Browser.GetMainFrame, Nothing, Nothing) : Return
             Calls.Add(Sub()
                           Dim Ok = True, Result As Object
                           Try

@@ -20,6 +20,7 @@ Namespace CefSharp
         Private NextId As Integer
         Private Proc As Process
         Friend ReadOnly Sessions As New ConcurrentDictionary(Of String, Action(Of String, Dictionary(Of String, Object)))
+        Private ReadOnly Attached As New ConcurrentDictionary(Of String, String)
         Friend Event BrowserEvent(Method As String, Params As Dictionary(Of String, Object))
         Friend Port As Integer
         Friend ReadOnly ProfileDir As String = Path.Combine(Path.GetTempPath(), "cefstub-" & Guid.NewGuid.ToString("N"))
@@ -45,7 +46,7 @@ Namespace CefSharp
             File.WriteAllText(Path.Combine(ProfileDir, "Default", "Preferences"), "{""plugins"":{""always_open_pdf_externally"":true}}")
             Dim Exe = If(Environment.GetEnvironmentVariable("CHROMIUM_PATH"), "/usr/bin/chromium")
             Proc = Process.Start(New ProcessStartInfo(Exe, "--headless --no-sandbox --disable-gpu --remote-debugging-port=0 " &
-                $"--user-data-dir={ProfileDir} --no-first-run --disable-background-networking --disable-component-update --disable-sync --disable-features=BackForwardCache about:blank") With {
+                $"--user-data-dir={ProfileDir} --no-first-run --disable-background-networking --disable-component-update --disable-sync --disable-features=BackForwardCache,IsolateOrigins,site-per-process --disable-site-isolation-trials about:blank") With {
                 .UseShellExecute = False, .RedirectStandardError = True, .RedirectStandardOutput = True})
             AddHandler Proc.ErrorDataReceived, Sub(s, e)
                                                End Sub
@@ -72,16 +73,24 @@ Namespace CefSharp
                                      End Sub) With {.IsBackground = True, .Name = "CEF UI"}
             Worker.Start()
             Send("Target.setDiscoverTargets", New With {.discover = True})
+            Send("Target.setAutoAttach", New With {.autoAttach = True, .waitForDebuggerOnStart = True, .flatten = True, .filter = {New With {.type = "page"}}})
         End Sub
 
         Friend Sub Shutdown()
             Try
-                If Not Proc.HasExited Then Proc.Kill()
-                Proc.WaitForExit(3000)
+                Call_("Browser.close", TimeOut:=3000)
+                Proc.WaitForExit(5000)
                 Directory.Delete(ProfileDir, True)
             Catch
             End Try
         End Sub
+
+        ''' <summary>The session chromium attached to a page target, on which a new page waits to run.</summary>
+        Friend Function SessionOf(TargetId As String) As String
+            Dim s As String = Nothing
+            SpinWait.SpinUntil(Function() Attached.TryGetValue(TargetId, s), 5000)
+            Return s
+        End Function
 
         ''' <summary>Queues work on the event thread (CEF's UI thread here).</summary>
         Friend Sub Post(Work As Action)
@@ -141,6 +150,7 @@ Namespace CefSharp
                 Else
                     Dim Method As String = m("method"), Params As Dictionary(Of String, Object) = If(m.ContainsKey("params"), m("params"), New Dictionary(Of String, Object))
                     Dim Session As String = If(m.ContainsKey("sessionId"), m("sessionId"), Nothing)
+                    If Method = "Target.attachedToTarget" Then Attached(Params("targetInfo")("targetId")) = Params("sessionId")
                     Post(Sub()
                              Dim Handler As Action(Of String, Dictionary(Of String, Object)) = Nothing
                              If Session Is Nothing Then
@@ -151,6 +161,9 @@ Namespace CefSharp
                          End Sub)
                 End If
             Loop
+            For Each t In Pending.Values ' no reply comes any more
+                t.TrySetCanceled()
+            Next
         End Sub
 
     End Class

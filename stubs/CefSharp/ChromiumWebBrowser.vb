@@ -8,20 +8,8 @@ Imports System.Threading
 Namespace CefSharp
 
     Public NotInheritable Class Cef
-        Private Class EventThreadScheduler : Inherits TaskScheduler
-            Protected Overrides Sub QueueTask(t As Task)
-                Cdp.Instance.Post(Sub() TryExecuteTask(t))
-            End Sub
-            Protected Overrides Function TryExecuteTaskInline(t As Task, queued As Boolean) As Boolean
-                Return False
-            End Function
-            Protected Overrides Function GetScheduledTasks() As IEnumerable(Of Task)
-                Return Nothing
-            End Function
-        End Class
-
-        ''' <summary>Runs tasks on the event thread, which plays CEF's UI thread.</summary>
-        Public Shared ReadOnly Property UIThreadTaskFactory As New TaskFactory(New EventThreadScheduler)
+        ''' <summary>Its tasks run one at a time, in order, as on CEF's UI thread.</summary>
+        Public Shared ReadOnly Property UIThreadTaskFactory As New TaskFactory(New ConcurrentExclusiveSchedulerPair().ExclusiveScheduler)
 
     End Class
 
@@ -30,7 +18,7 @@ Namespace CefSharp
         Friend ReadOnly Owner As WinForms.ChromiumWebBrowser, Id As String
         Friend ParentFrame As Frame, ContextId As Integer, Status As Integer?
         Friend ReadOnly Queued As New List(Of String)
-        Friend _Url As String = "", _Name As String = ""
+        Friend _Url As String = ""
 
         Friend Sub New(Owner As WinForms.ChromiumWebBrowser, Id As String, Parent As Frame)
             Me.Owner = Owner : Me.Id = Id : ParentFrame = Parent
@@ -46,11 +34,6 @@ Namespace CefSharp
         Public ReadOnly Property Url As String Implements IFrame.Url
             Get
                 Return _Url
-            End Get
-        End Property
-        Public ReadOnly Property Name As String Implements IFrame.Name
-            Get
-                Return _Name
             End Get
         End Property
         Public ReadOnly Property Parent As IFrame Implements IFrame.Parent
@@ -217,7 +200,7 @@ Namespace CefSharp.WinForms
         Private Sub CreateBrowser()
             Dim c = Cdp.Instance
             TargetId = If(PopupTargetId, c.Call_("Target.createTarget", New With {.url = "about:blank"})("targetId"))
-            SessionId = c.Call_("Target.attachToTarget", New With {.targetId = TargetId, .flatten = True})("sessionId")
+            SessionId = c.SessionOf(TargetId)
             c.Sessions(SessionId) = AddressOf OnEvent
             Frames(TargetId) = New Frame(Me, TargetId, Nothing)
             For Each m In {"Page.enable", "Runtime.enable", "Network.enable"}
@@ -230,6 +213,7 @@ Namespace CefSharp.WinForms
             SizePage()
             _IsBrowserInitialized = True
             RaiseEvent IsBrowserInitializedChanged(Me, EventArgs.Empty)
+            Call_("Runtime.runIfWaitingForDebugger")
             If StartUrl > "" Then LoadUrl(StartUrl)
         End Sub
 
@@ -238,8 +222,7 @@ Namespace CefSharp.WinForms
             RequestPaint()
         End Sub
 
-        ' The page has focus while the control has, as CEF gives it; headless chromium's own window
-        ' focus never changes, so the page is told.
+        ' The page has focus while the control has, as in CEF: headless chromium's own never changes.
         Protected Overrides Sub OnGotFocus(e As EventArgs)
             MyBase.OnGotFocus(e)
             PageFocus(True)
@@ -267,7 +250,7 @@ Namespace CefSharp.WinForms
             Task.Delay(250).ContinueWith(
                 Sub()
                     PaintPending = 0
-                    Dim r = Call_("Page.captureScreenshot", New With {.format = "png"})
+                    Dim r = Capture(New With {.format = "png"})
                     If r Is Nothing OrElse IsDisposed Then Return
                     Dim Img = Image.FromStream(New MemoryStream(Convert.FromBase64String(r("data"))))
                     Try
@@ -276,6 +259,13 @@ Namespace CefSharp.WinForms
                     End Try
                 End Sub)
         End Sub
+
+        ' Chromium puts back the metrics a capture began with: a zoom set meanwhile is set again.
+        Friend Function Capture(P As Object) As Dictionary(Of String, Object)
+            Dim n = Zooms
+            Capture = Call_("Page.captureScreenshot", P)
+            If n <> Zooms Then SetZoom()
+        End Function
 
         Public Sub LoadUrl(url As String)
             If SessionId Is Nothing Then StartUrl = url : Return
@@ -392,6 +382,8 @@ Namespace CefSharp.WinForms
         Private Sub SetLoading(Value As Boolean)
             If Not Value Then
                 Dim h = Call_("Page.getNavigationHistory")
+                ' The about:blank the page was made with leaves the history.
+                If h?("currentIndex") = 1 AndAlso h("entries")(0)("url") = "about:blank" Then Call_("Page.resetNavigationHistory") : h = Call_("Page.getNavigationHistory")
                 If h IsNot Nothing Then
                     _CanGoBack = h("currentIndex") > 0
                     _CanGoForward = h("currentIndex") < CType(h("entries"), Object()).Length - 1
@@ -438,10 +430,9 @@ Namespace CefSharp.WinForms
                 Case "Page.frameNavigated"
                     Dim d = P("frame")
                     f = GetFrame(d("id"), If(d.ContainsKey("parentId"), d("parentId"), Nothing))
-                    f._Url = If(d.ContainsKey("unreachableUrl"), d("unreachableUrl"), d("url"))
-                    f._Name = If(d.ContainsKey("name"), d("name"), "")
+                    f._Url = MapUrl(If(d.ContainsKey("unreachableUrl"), d("unreachableUrl"), d("url")), False)
                     f.Status = If(d.ContainsKey("unreachableUrl"), 0, If(f.Status, 200))
-                    f.SetContext(0)
+                    If Not f.IsMain Then f.SetContext(0) ' a main frame's contexts were cleared, unless its window was kept
                     If f.IsMain Then
                         SetAddress(f.Url)
                         If Not IsLoading Then SetLoading(True)
@@ -471,7 +462,7 @@ Namespace CefSharp.WinForms
                     For Each f In Frames.Values.Where(Function(x) x.ContextId = P("executionContextId"))
                         f.SetContext(0)
                     Next
-                Case "Runtime.executionContextsCleared"
+                Case "Runtime.executionContextsCleared", "Inspector.targetCrashed"
                     For Each f In Frames.Values
                         f.SetContext(0)
                     Next
@@ -507,17 +498,9 @@ Namespace CefSharp.WinForms
         End Sub
 
         Private Shared Function ToResourceType(Type As String, Main As Boolean) As ResourceType
-            Select Case Type
-                Case "Document" : Return If(Main, ResourceType.MainFrame, ResourceType.SubFrame)
-                Case "Stylesheet" : Return ResourceType.Stylesheet
-                Case "Script" : Return ResourceType.Script
-                Case "Image" : Return ResourceType.Image
-                Case "Font" : Return ResourceType.FontResource
-                Case "Media" : Return ResourceType.Media
-                Case "XHR", "Fetch" : Return ResourceType.Xhr
-                Case "Ping" : Return ResourceType.Ping
-                Case Else : Return ResourceType.SubResource
-            End Select
+            Dim i = Array.IndexOf("Document Stylesheet Script Image Font Media XHR Fetch Ping".Split, Type)
+            Return If(i < 0, ResourceType.SubResource, {If(Main, ResourceType.MainFrame, ResourceType.SubFrame), ResourceType.Stylesheet, ResourceType.Script,
+                ResourceType.Image, ResourceType.FontResource, ResourceType.Media, ResourceType.Xhr, ResourceType.Xhr, ResourceType.Ping}(i))
         End Function
 
         ''' <summary>Every request passes the request handler; a blocked one fails, a LoadHtml address is
@@ -602,7 +585,7 @@ Namespace CefSharp.DevTools.Page
             Dim P As New Dictionary(Of String, Object) From {{"format", If(format, CaptureScreenshotFormat.Png).ToString.ToLower}}
             If quality.HasValue And format <> CaptureScreenshotFormat.Png Then P("quality") = quality.Value
             If clip IsNot Nothing Then P("clip") = New With {.x = clip.X, .y = clip.Y, .width = clip.Width, .height = clip.Height, .scale = clip.Scale}
-            Return Browser.Send("Page.captureScreenshot", P).ContinueWith(Function(t) New CaptureScreenshotResponse(Convert.FromBase64String(t.Result("data"))))
+            Return Task.Run(Function() New CaptureScreenshotResponse(Convert.FromBase64String(Browser.Capture(P)("data"))))
         End Function
     End Class
 

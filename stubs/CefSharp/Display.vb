@@ -49,6 +49,8 @@ Namespace CefSharp.WinForms
                 ElseIf PageSsl.IsSecureConnection And u.StartsWith("http:") Then
                     PageSsl = New SslStatus(True, PageSsl.CertStatus, SslContentStatus.DisplayedInsecureContent, PageSsl.X509Certificate)
                 End If
+            ElseIf Method = "Page.frameStartedLoading" AndAlso P("frameId") = TargetId Then
+                PageSsl = New NavigationEntry().SslStatus
             ElseIf Method = "Page.loadEventFired" AndAlso DisplayHandler IsNot Nothing Then
                 Dim r = Cdp.Instance.Call_("Runtime.evaluate", New With {.returnByValue = True, .expression = "[].map.call(document.querySelectorAll('link[rel~=icon i]'),function(l){return l.href})" &
                     ".concat(/^http/.test(location.protocol)?[location.origin+'/favicon.ico']:[])"}, SessionId, 3000)

@@ -41,7 +41,7 @@ Namespace CefSharp.WinForms
             Dim d As DownloadCallback = Nothing, h = DownloadHandler, m As String = ""
             If Method = "Browser.downloadWillBegin" AndAlso Frames.ContainsKey(P("frameId")) Then
                 Mimes.TryRemove(P("url"), m)
-                d = New DownloadCallback With {.Guid = P("guid"), .Item = New DownloadItem With {.Url = P("url"), .SuggestedFileName = P("suggestedFilename"), .MimeType = If(m, ""), .IsInProgress = True}}
+                d = New DownloadCallback With {.Guid = P("guid"), .Item = New DownloadItem With {.Url = P("url"), .SuggestedFileName = P("suggestedFilename"), .MimeType = If(m, "")}}
                 If h Is Nothing OrElse Not h.CanDownload(Me, Me, d.Item.Url, "GET") Then d.Cancel() : Return
                 Downloads(d.Guid) = d
                 h.OnBeforeDownload(Me, Me, d.Item, d)
@@ -50,7 +50,7 @@ Namespace CefSharp.WinForms
                 i.TotalBytes = P("totalBytes") : i.ReceivedBytes = P("receivedBytes")
                 If P("state") <> "inProgress" Then
                     Downloads.TryRemove(d.Guid, Nothing)
-                    i.IsInProgress = False : i.IsCancelled = True
+                    i.IsCancelled = True
                     Try
                         If P("state") = "completed" And i.FullPath > "" Then File.Copy(Temp, i.FullPath, True) : i.IsCancelled = False : i.IsComplete = True
                         File.Delete(Temp)

@@ -23,11 +23,15 @@ Namespace CefSharp.WinForms
 
         Private Sub SendKey(Type As KeyType, Code As Integer, Mods As Keys, Optional Text As String = "")
             Dim m = CInt(Mods) >> 16 ' Shift 1, Ctrl 2, Alt 4: CEF's flags are twice that
+            ' The DOM's key and code: a letter, a digit, or the key's name as the DOM spells it.
+            Dim n = CType(Code, Keys).ToString, i = Array.IndexOf("Back Left Up Right Down Prior Next Menu ControlKey ShiftKey Return".Split, n)
+            If i >= 0 Then n = "Backspace ArrowLeft ArrowUp ArrowRight ArrowDown PageUp PageDown Alt Control Shift Enter".Split()(i)
+            Dim Dom = If(n.Length = 1, "Key" & n, If(n Like "D#", "Digit" & n(1), n)), Key = If(Text > "", Text, If(n.Length = 1, If(m And 1, n, n.ToLower), If(n Like "D#", n(1), n)))
             Cdp.Instance.Post(
                 Sub()
                     Dim h = KeyboardHandler, Shortcut As Boolean
                     If h IsNot Nothing AndAlso (h.OnPreKeyEvent(Me, Me, Type, Code, Code, m * 2, False, Shortcut) OrElse h.OnKeyEvent(Me, Me, Type, Code, Code, m * 2, False)) Then Return
-                    Send("Input.dispatchKeyEvent", New With {.type = {"rawKeyDown", "keyDown", "keyUp", "char"}(Type), .windowsVirtualKeyCode = Code,
+                    Send("Input.dispatchKeyEvent", New With {.type = {"rawKeyDown", "keyDown", "keyUp", "char"}(Type), .windowsVirtualKeyCode = Code, .key = Key, .code = Dom,
                          .modifiers = (m And 2) Or (m And 1) * 8 Or m \ 4, .text = Text})
                     RequestPaint()
                 End Sub)
@@ -50,7 +54,7 @@ Namespace CefSharp.WinForms
             MyBase.OnMouseWheel(e) : SendMouse("mouseWheel", e)
         End Sub
 
-        ''' <summary>The place of the MenuHandler (context menu issue).</summary>
+        ''' <summary>The right click to the page (Requests.vb).</summary>
         Partial Private Sub RightClick(e As MouseEventArgs)
         End Sub
 

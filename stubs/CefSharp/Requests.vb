@@ -37,7 +37,7 @@ Namespace CefSharp.WinForms
             If Not m.Success OrElse Not Schemes.TryGetValue(m.Groups(1).Value, Dir) Then Return False
             Dim f = Path.GetFullPath(Path.Combine(Dir, Uri.UnescapeDataString(m.Groups(2).Value))), Ok = f.StartsWith(Path.GetFullPath(Dir)) AndAlso File.Exists(f)
             Dim t = " .html text/html .js text/javascript .mjs text/javascript .css text/css .json application/json .svg image/svg+xml .png image/png .pdf application/pdf".Split(" "c), i = Array.IndexOf(t, Path.GetExtension(f).ToLower)
-            Send("Fetch.fulfillRequest", New With {.requestId = Id, .responseCode = If(Ok, 200, 404), .body = If(Ok, Convert.ToBase64String(File.ReadAllBytes(f)), ""),
+            Send("Fetch.fulfillRequest", New With {.requestId = Id, .responseCode = If(Ok, 200, 404), .body = Convert.ToBase64String(If(Ok, File.ReadAllBytes(f), System.Text.Encoding.UTF8.GetBytes("Not found"))),
                  .responseHeaders = {New With {.name = "Content-Type", .value = If(i > 0, t(i + 1), "application/octet-stream")}}})
             Return True
         End Function
@@ -84,7 +84,8 @@ Namespace CefSharp.WinForms
             If Opener Then b.PopupTarget = i("targetId") : b.Popup() Else b.LifeSpanHandler?.DoClose(b, b)
         End Sub
 
-        ' After window.open and its target: the handler's new browser attaches to that target.
+        ' After window.open and its target: the handler's new browser attaches to that target, which
+        ' waits for it; with none, the page runs unseen.
         Private Sub Popup()
             If PopupOpen Is Nothing Or PopupTarget Is Nothing Then Return
             Dim o = PopupOpen, Id = PopupTarget, NewBrowser As IWebBrowser = Nothing, f As New PopupFeatures
@@ -97,15 +98,21 @@ Namespace CefSharp.WinForms
             If LifeSpanHandler IsNot Nothing AndAlso LifeSpanHandler.OnBeforePopup(Me, Me, GetMainFrame, o("url"), o("windowName"), Kind, o("userGesture"), f, Nothing, Nothing, False, NewBrowser) Then
                 Cdp.Instance.Send("Target.closeTarget", New With {.targetId = Id})
             ElseIf TypeOf NewBrowser Is ChromiumWebBrowser Then
-                With CType(NewBrowser, ChromiumWebBrowser) : .PopupTargetId = Id : .StartUrl = o("url") : End With
+                CType(NewBrowser, ChromiumWebBrowser).PopupTargetId = Id
+            Else
+                Cdp.Instance.Send("Runtime.runIfWaitingForDebugger", , Cdp.Instance.SessionOf(Id))
             End If
         End Sub
 
         Private Sub RightClick(e As MouseEventArgs)
             If SessionId Is Nothing Then Return
             Send("Input.dispatchMouseEvent", New With {.type = "mousePressed", .x = e.X, .y = e.Y, .button = "right", .clickCount = 1})
-            Send("Input.dispatchMouseEvent", New With {.type = "mouseReleased", .x = e.X, .y = e.Y, .button = "right", .clickCount = 1}).ContinueWith(
-                Sub(t) Cdp.Instance.Post(Sub() MenuHandler?.OnBeforeContextMenu(Me, Me, GetMainFrame, Nothing, Nothing)))
+            Send("Input.dispatchMouseEvent", New With {.type = "mouseReleased", .x = e.X, .y = e.Y, .button = "right", .clickCount = 1})
+        End Sub
+
+        ' The menu comes through the page (Binding.vb), not WinForms' message to the parent's menu.
+        Protected Overrides Sub WndProc(ByRef m As Message)
+            If m.Msg <> &H7B Then MyBase.WndProc(m) ' WM_CONTEXTMENU
         End Sub
 
     End Class

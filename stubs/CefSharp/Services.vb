@@ -20,17 +20,19 @@ Namespace CefSharp
     End Class
 
     Partial Friend Class Frame
-        ''' <summary>Loads url as this frame would, with its cookies.</summary>
+        ''' <summary>Loads url with this frame's cookies: the body of any answer, an HTTP error's too.</summary>
         Public Function DownloadUrlAsync(url As String) As Task(Of Byte()) Implements IFrame.DownloadUrlAsync
             Return Task.Run(Function()
-                                Dim r = Owner.Send("Network.loadNetworkResource", New With {.frameId = Id, url, .options = New With {.disableCache = True, .includeCredentials = True}}).Result("resource")
-                                Dim m As New MemoryStream, d As Dictionary(Of String, Object), h = New With {.handle = r("stream")}
-                                Do
-                                    d = Owner.Send("IO.read", h).Result
-                                    Dim b = If(d("base64Encoded"), Convert.FromBase64String(d("data")), Text.Encoding.UTF8.GetBytes(d("data")))
-                                    m.Write(b, 0, b.Length)
-                                Loop Until d("eof")
-                                Owner.Send("IO.close", h)
+                                Dim q = Net.WebRequest.Create(url), r As Net.WebResponse, m As New MemoryStream
+                                q.Headers("Cookie") = String.Join("; ", CType(Owner.Send("Network.getCookies", New With {.urls = {url}}).Result("cookies"), Object()).Select(Function(c) $"{c("name")}={c("value")}"))
+                                Try
+                                    r = q.GetResponse
+                                Catch ex As Net.WebException When ex.Response IsNot Nothing
+                                    r = ex.Response
+                                End Try
+                                Using r
+                                    r.GetResponseStream.CopyTo(m)
+                                End Using
                                 Return m.ToArray
                             End Function)
         End Function
@@ -41,8 +43,7 @@ End Namespace
 Namespace CefSharp.WinForms
 
     Partial Public Class ChromiumWebBrowser
-        Private Shared Clip As Task(Of String) = Task.FromResult("")
-        Private Zoom As Double = 1, MuteScript As String, DevToolsView As ChromiumWebBrowser
+        Private Zoom As Double = 1, Zooms As Integer, MuteScript As String, DevToolsView As ChromiumWebBrowser
 
         Private Sub StartServices(s As Object, e As EventArgs) Handles Me.IsBrowserInitializedChanged
             Call_("Runtime.addBinding", New With {.name = "cefStatus"})
@@ -77,6 +78,7 @@ Namespace CefSharp.WinForms
         End Sub
 
         Private Sub SetZoom()
+            Zooms += 1
             If SessionId > "" Then Send("Emulation.setDeviceMetricsOverride", New With {.width = Math.Max(CInt(Width / Zoom), 1), .height = Math.Max(CInt(Height / Zoom), 1), .deviceScaleFactor = Zoom, .mobile = False})
             RequestPaint()
         End Sub
@@ -105,9 +107,10 @@ Namespace CefSharp.WinForms
             RequestPaint()
         End Sub
 
-        ''' <summary>The stand-in's own clipboard, shared by its pages.</summary>
+        ''' <summary>The selection to the system clipboard; with nothing selected it stays as it is.</summary>
         Public Sub Copy()
-            Clip = Send("Runtime.evaluate", New With {.returnByValue = True, .expression = "(function(a){return a&&a.selectionStart!=null?a.value.slice(a.selectionStart,a.selectionEnd):''+getSelection()})(document.activeElement)"}).ContinueWith(Function(t) CStr(t.Result("result")("value")))
+            Dim s As String = Call_("Runtime.evaluate", New With {.returnByValue = True, .expression = "(function(a){return a&&a.selectionStart!=null?a.value.slice(a.selectionStart,a.selectionEnd):''+getSelection()})(document.activeElement)"})?("result")("value")
+            If s > "" Then Clipboard.SetText(s)
         End Sub
 
         Public Sub Cut()
@@ -116,7 +119,7 @@ Namespace CefSharp.WinForms
         End Sub
 
         Public Sub Paste()
-            Clip.ContinueWith(Sub(t) Exec("insertText", t.Result))
+            Exec("insertText", Clipboard.GetText)
         End Sub
 
         Public Sub SelectAll()

@@ -4,9 +4,7 @@ Namespace User32
 
     Public Enum ShowWindowCommands
         Hide = 0
-        Normal = 1
         ShowNoActivate = 4
-        Show = 5
     End Enum
 
     Public Module NativeMethods
