@@ -33,7 +33,7 @@ Public Class CSDOMHost
     End Property
 
     ''' <summary>The page's render process: the renderer whose CPU time grows most while the page is kept
-    ''' busy, against as long a time before, so another busy page does not count. 0 when it cannot be told.</summary>
+    ''' busy, against as long a time idle before. 0 when it cannot be told.</summary>
     Friend ReadOnly Property ProcessId As Integer
         Get
             Dim Cpu = Function() Utilities.Await(Base.DevTools.SystemInfo.GetProcessInfoAsync, 5000)?.ProcessInfo.Where(Function(p) p.Type = "renderer").ToDictionary(Function(p) p.Id, Function(p) p.CpuTime)
@@ -105,11 +105,27 @@ Public Class CSDOMHost
         Return Data
     End Function
 
-    ''' <summary>Called by a page listener that a proxy added; the event is kept in DOM.Ref under RefName.
-    ''' The page's calls run one at a time: the next event waits until this one's handler returns.</summary>
+    ''' <summary>Called by a page listener that a proxy added; the event is kept in DOM.Ref under RefName.</summary>
     Public Sub ListenerEvent(Key As Integer, Type As String, RefName As String)
         Dim Proxy As CSHTMLElement = Nothing
-        If Handlers.TryGetValue(Key, Proxy) And Locals.IsAvailable(Base) Then Base.Invoke(Sub() Proxy.Fire(Type, RefName))
+        If Handlers.TryGetValue(Key, Proxy) And Locals.IsAvailable(Base) Then Waiting.Enqueue(Sub() Proxy.Fire(Type, RefName)) : Base.BeginInvoke(New Action(AddressOf FireNext))
+    End Sub
+
+    ' Listener events in turn on the UI thread: the next comes only after the handler before returned.
+    Private ReadOnly Waiting As New Concurrent.ConcurrentQueue(Of Action)
+    Private Firing As Boolean
+
+    Private Sub FireNext()
+        Dim a As Action = Nothing
+        If Firing Then Return
+        Firing = True
+        While Waiting.TryDequeue(a)
+            Try
+                a()
+            Catch
+            End Try
+        End While
+        Firing = False
     End Sub
 
 End Class

@@ -7,7 +7,6 @@ Public Module Locals
     ''' <summary>Visited pages for an address box: one item per url, sorted by url.</summary>
     Public ReadOnly AutoUrlList As New List(Of AutoUrlItem)
 
-    ''' <summary>With PDFEnabled, PDF downloads are shown in the pdf.js viewer.</summary>
     Public Property PDFEnabled As Boolean = True
 
     Private _InstanceAuto As AutoFill
@@ -147,7 +146,7 @@ Public Module Locals
                 Data = FromBase64(Url.Split(","c).Last)
             Else
                 Dim r = Net.WebRequest.Create(Url)
-                r.Timeout = 5000 ' a WebClient would block the UI thread for up to 100 s
+                r.Timeout = 5000
                 Using Res = r.GetResponse, s = Res.GetResponseStream, m As New IO.MemoryStream
                     s.CopyTo(m) : Data = m.ToArray
                 End Using

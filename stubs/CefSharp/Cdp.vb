@@ -85,7 +85,7 @@ Namespace CefSharp
             End Try
         End Sub
 
-        ''' <summary>The session chromium attached to a page target, on which a new page waits to run.</summary>
+        ''' <summary>A page target's session, on which a new page waits to run.</summary>
         Friend Function SessionOf(TargetId As String) As String
             Dim s As String = Nothing
             SpinWait.SpinUntil(Function() Attached.TryGetValue(TargetId, s), 5000)
@@ -161,7 +161,7 @@ Namespace CefSharp
                          End Sub)
                 End If
             Loop
-            For Each t In Pending.Values ' no reply comes any more
+            For Each t In Pending.Values
                 t.TrySetCanceled()
             Next
         End Sub

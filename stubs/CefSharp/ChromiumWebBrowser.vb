@@ -250,7 +250,7 @@ Namespace CefSharp.WinForms
             Task.Delay(250).ContinueWith(
                 Sub()
                     PaintPending = 0
-                    Dim r = Capture(New With {.format = "png"})
+                    Dim r = CapturePage(New With {.format = "png"})
                     If r Is Nothing OrElse IsDisposed Then Return
                     Dim Img = Image.FromStream(New MemoryStream(Convert.FromBase64String(r("data"))))
                     Try
@@ -261,9 +261,9 @@ Namespace CefSharp.WinForms
         End Sub
 
         ' Chromium puts back the metrics a capture began with: a zoom set meanwhile is set again.
-        Friend Function Capture(P As Object) As Dictionary(Of String, Object)
+        Friend Function CapturePage(P As Object) As Dictionary(Of String, Object)
             Dim n = Zooms
-            Capture = Call_("Page.captureScreenshot", P)
+            CapturePage = Call_("Page.captureScreenshot", P)
             If n <> Zooms Then SetZoom()
         End Function
 
@@ -432,7 +432,7 @@ Namespace CefSharp.WinForms
                     f = GetFrame(d("id"), If(d.ContainsKey("parentId"), d("parentId"), Nothing))
                     f._Url = MapUrl(If(d.ContainsKey("unreachableUrl"), d("unreachableUrl"), d("url")), False)
                     f.Status = If(d.ContainsKey("unreachableUrl"), 0, If(f.Status, 200))
-                    If Not f.IsMain Then f.SetContext(0) ' a main frame's contexts were cleared, unless its window was kept
+                    If Not f.IsMain Then f.SetContext(0) ' a main frame's were cleared, or its window kept
                     If f.IsMain Then
                         SetAddress(f.Url)
                         If Not IsLoading Then SetLoading(True)
@@ -585,7 +585,7 @@ Namespace CefSharp.DevTools.Page
             Dim P As New Dictionary(Of String, Object) From {{"format", If(format, CaptureScreenshotFormat.Png).ToString.ToLower}}
             If quality.HasValue And format <> CaptureScreenshotFormat.Png Then P("quality") = quality.Value
             If clip IsNot Nothing Then P("clip") = New With {.x = clip.X, .y = clip.Y, .width = clip.Width, .height = clip.Height, .scale = clip.Scale}
-            Return Task.Run(Function() New CaptureScreenshotResponse(Convert.FromBase64String(Browser.Capture(P)("data"))))
+            Return Task.Run(Function() New CaptureScreenshotResponse(Convert.FromBase64String(Browser.CapturePage(P)("data"))))
         End Function
     End Class
 

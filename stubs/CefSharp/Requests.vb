@@ -84,8 +84,7 @@ Namespace CefSharp.WinForms
             If Opener Then b.PopupTarget = i("targetId") : b.Popup() Else b.LifeSpanHandler?.DoClose(b, b)
         End Sub
 
-        ' After window.open and its target: the handler's new browser attaches to that target, which
-        ' waits for it; with none, the page runs unseen.
+        ' After window.open and its target: the handler's new browser attaches to that waiting target.
         Private Sub Popup()
             If PopupOpen Is Nothing Or PopupTarget Is Nothing Then Return
             Dim o = PopupOpen, Id = PopupTarget, NewBrowser As IWebBrowser = Nothing, f As New PopupFeatures

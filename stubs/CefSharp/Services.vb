@@ -107,7 +107,7 @@ Namespace CefSharp.WinForms
             RequestPaint()
         End Sub
 
-        ''' <summary>The selection to the system clipboard; with nothing selected it stays as it is.</summary>
+        ''' <summary>The selection, if any, to the system clipboard.</summary>
         Public Sub Copy()
             Dim s As String = Call_("Runtime.evaluate", New With {.returnByValue = True, .expression = "(function(a){return a&&a.selectionStart!=null?a.value.slice(a.selectionStart,a.selectionEnd):''+getSelection()})(document.activeElement)"})?("result")("value")
             If s > "" Then Clipboard.SetText(s)
