@@ -22,7 +22,7 @@ Public Class CSWindow
         End Get
     End Property
 
-    ''' <summary>The script's value in this frame. A script that fails, or a frame that is gone, throws.</summary>
+    ''' <summary>The script's value in this frame; a failure, or a frame that is gone, throws.</summary>
     Friend Function Eval(Script As String) As Object
         Dim r = Utilities.Await(Base.Browser.GetBrowser.GetFrame(FrameId)?.EvaluateScriptAsync(Script), 5000)
         If Not If(r?.Success, False) Then Throw New InvalidOperationException(r?.Message)

@@ -43,7 +43,7 @@ Partial Public Class DownloadBar
              End Sub)
     End Sub
 
-    ''' <summary>Runs on the UI thread that made the bar, so its window is made there too.</summary>
+    ''' <summary>Runs on the UI thread that made the bar.</summary>
     Private Sub OnUI(Action As Action)
         UI.Post(Sub(s) Action(), Nothing)
     End Sub

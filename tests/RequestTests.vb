@@ -94,7 +94,7 @@ Public Class RequestTests
                 Dim b = V.Controls.OfType(Of CefSharp.WinForms.ChromiumWebBrowser).First, Click = Sub() GetType(Control).GetMethod("OnMouseUp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(b, {New MouseEventArgs(MouseButtons.Right, 1, 50, 50, 0)})
                 Click()
                 Assert.True(WaitFor(Function() Shown And Target = "box"))
-                V.ExecuteAsync("box.oncontextmenu=function(){return false}") : Target = ""
+                V.Evaluate("box.oncontextmenu=function(){return false}") : Target = ""
                 Click()
                 Assert.False(WaitFor(Function() Target > "", 1500))
             End Sub)

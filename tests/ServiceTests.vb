@@ -119,6 +119,7 @@ Public Class ServiceTests
                 A.TerminateRenderProcess()
                 Assert.True(WaitFor(Function() A.TextContent = ""))
                 Assert.Equal("alive", B.TextContent)
+                B.Parent.Dispose()
             End Sub)
     End Sub
 

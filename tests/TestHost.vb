@@ -13,7 +13,7 @@ Public Module TestHost
 
     Sub New()
         Dim Ready As New ManualResetEvent(False), Frm As Form = Nothing
-        ' The thread must not touch this module's fields while its constructor runs.
+        ' Locals only: the module is still being constructed.
         Dim t As New Thread(Sub()
                                 Frm = New Form
                                 Dim h = Frm.Handle

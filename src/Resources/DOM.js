@@ -1,7 +1,7 @@
 (function (L) {
     if (window.DOM) return;
     var DOM = window.DOM = { Ref: {}, els: {}, n: 0, ls: {}, k: Math.random() }, mon, timer, fired, R = DOM.Ref;
-    try { R = top.DOM.Ref; } catch (x) { } // CSEvent reads top's
+    try { R = top.DOM.Ref; } catch (x) { }
     function raise(name, data) { if (window.DOMHost) return DOMHost.pageEvent(name, data === undefined ? null : data); }
     DOM.ref = function (el) { if (!el) return ''; if (!el[DOM.k]) DOM.els[el[DOM.k] = ++DOM.n] = el; return el[DOM.k] + ',' + el.tagName; };
     DOM.el = function (id) { return id < 0 ? document : DOM.els[id]; };

@@ -260,7 +260,7 @@ Namespace CefSharp.WinForms
                 End Sub)
         End Sub
 
-        ' Chromium puts back the metrics a capture began with: a zoom set meanwhile is set again.
+        ' A capture puts back its first metrics: a zoom set meanwhile is set again.
         Friend Function CapturePage(P As Object) As Dictionary(Of String, Object)
             Dim n = Zooms
             CapturePage = Call_("Page.captureScreenshot", P)

@@ -23,7 +23,6 @@ Namespace CefSharp.WinForms
 
         Private Sub SendKey(Type As KeyType, Code As Integer, Mods As Keys, Optional Text As String = "")
             Dim m = CInt(Mods) >> 16 ' Shift 1, Ctrl 2, Alt 4: CEF's flags are twice that
-            ' The DOM's key and code
             Dim n = CType(Code, Keys).ToString, i = Array.IndexOf("Back Left Up Right Down Prior Next Menu ControlKey ShiftKey Return".Split, n)
             If i >= 0 Then n = "Backspace ArrowLeft ArrowUp ArrowRight ArrowDown PageUp PageDown Alt Control Shift Enter".Split()(i)
             Dim Dom = If(n.Length = 1, "Key" & n, If(n Like "D#", "Digit" & n(1), n)), Key = If(Text > "", Text, If(n.Length = 1, If(m And 1, n, n.ToLower), If(n Like "D#", n(1), n)))

@@ -109,9 +109,9 @@ Namespace CefSharp.WinForms
             Send("Input.dispatchMouseEvent", New With {.type = "mouseReleased", .x = e.X, .y = e.Y, .button = "right", .clickCount = 1})
         End Sub
 
-        ' The menu comes through the page (Binding.vb), not WinForms' message to the parent's menu.
+        ' The menu comes through the page (Binding.vb), not WinForms' WM_CONTEXTMENU.
         Protected Overrides Sub WndProc(ByRef m As Message)
-            If m.Msg <> &H7B Then MyBase.WndProc(m) ' WM_CONTEXTMENU
+            If m.Msg <> &H7B Then MyBase.WndProc(m)
         End Sub
 
     End Class

@@ -20,7 +20,7 @@ Namespace CefSharp
     End Class
 
     Partial Friend Class Frame
-        ''' <summary>Loads url with this frame's cookies: the body of any answer, an HTTP error's too.</summary>
+        ''' <summary>Loads url with this frame's cookies; an HTTP error gives its body too.</summary>
         Public Function DownloadUrlAsync(url As String) As Task(Of Byte()) Implements IFrame.DownloadUrlAsync
             Return Task.Run(Function()
                                 Dim q = Net.WebRequest.Create(url), r As Net.WebResponse, m As New MemoryStream
