@@ -111,13 +111,13 @@ Public Class CSDOMHost
         If Handlers.TryGetValue(Key, Proxy) And Locals.IsAvailable(Base) Then Waiting.Enqueue(Sub() Proxy.Fire(Type, RefName)) : Base.BeginInvoke(New Action(AddressOf FireNext))
     End Sub
 
-    ' Listener events in turn, not within a wait: the next after the handler before returned.
+    ' Listener events in turn, not within a proxy's wait: the next after the handler before returned.
     Private ReadOnly Waiting As New Concurrent.ConcurrentQueue(Of Action)
     Private WithEvents Turn As New Timer With {.Interval = 10, .Enabled = True}
 
     Private Sub FireNext() Handles Turn.Tick
         Dim a As Action = Nothing
-        If Utilities.Pumping > 0 Or Not Turn.Enabled Then Return
+        If CSWindow.Waits > 0 Or Not Turn.Enabled Then Return
         Turn.Stop()
         While Waiting.TryDequeue(a)
             Try

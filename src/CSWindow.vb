@@ -5,6 +5,7 @@ Public Class CSWindow
     Friend ReadOnly Parent As CSWindow
     Public ReadOnly Property FrameId As Long
     Friend ReadOnly _frames As New Dictionary(Of Long, CSWindow)
+    Friend Shared Waits As Integer ' proxies waiting on a page: CSDOMHost holds listener events meanwhile
 
     Friend Sub New(Base As DOMBase, Parent As CSWindow, FrameId As Long)
         Me.Base = Base : Me.Parent = Parent : _FrameId = FrameId
@@ -24,7 +25,9 @@ Public Class CSWindow
 
     ''' <summary>The script's value in this frame; a failure, or a frame that is gone, throws.</summary>
     Friend Function Eval(Script As String) As Object
+        Waits += 1
         Dim r = Utilities.Await(Base.Browser.GetBrowser.GetFrame(FrameId)?.EvaluateScriptAsync(Script), 5000)
+        Waits -= 1
         If Not If(r?.Success, False) Then Throw New InvalidOperationException(r?.Message)
         Return r.Result
     End Function

@@ -11,17 +11,14 @@ Public Module Utilities
         Pump(Task, ms)
     End Sub
 
-    Friend Pumping As Integer ' waits in progress: CSDOMHost holds listener events meanwhile
 
     Private Function Pump(Task As Task, ms As Integer) As Boolean
         If Task Is Nothing Then Return False
         Dim sw = Stopwatch.StartNew, h = CType(Task, IAsyncResult).AsyncWaitHandle
-        Pumping += 1
         Do Until Task.IsCompleted OrElse sw.ElapsedMilliseconds >= ms
             Application.DoEvents()
             h.WaitOne(5)
         Loop
-        Pumping -= 1
         Return Task.IsCompleted
     End Function
 
