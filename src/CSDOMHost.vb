@@ -113,19 +113,21 @@ Public Class CSDOMHost
 
     ' Listener events in turn, not within a proxy's wait: the next after the handler before returned.
     Private ReadOnly Waiting As New Concurrent.ConcurrentQueue(Of Action)
-    Private WithEvents Turn As New Timer With {.Interval = 10, .Enabled = True}
+    Private WithEvents Turn As New Timer With {.Interval = 10}
+    Private Firing As Boolean
 
     Private Sub FireNext() Handles Turn.Tick
         Dim a As Action = Nothing
-        If CSWindow.Waits > 0 Or Not Turn.Enabled Then Return
-        Turn.Stop()
+        Turn.Enabled = CSWindow.Waits > 0 ' held: try again
+        If Turn.Enabled Or Firing Then Return
+        Firing = True
         While Waiting.TryDequeue(a)
             Try
                 a()
             Catch
             End Try
         End While
-        Turn.Start()
+        Firing = False
     End Sub
 
 End Class

@@ -5,7 +5,7 @@ Public Class CSWindow
     Friend ReadOnly Parent As CSWindow
     Public ReadOnly Property FrameId As Long
     Friend ReadOnly _frames As New Dictionary(Of Long, CSWindow)
-    Friend Shared Waits As Integer ' proxies waiting on a page: CSDOMHost holds listener events meanwhile
+    Friend Shared Waits As Integer ' proxies waiting: CSDOMHost holds listener events
 
     Friend Sub New(Base As DOMBase, Parent As CSWindow, FrameId As Long)
         Me.Base = Base : Me.Parent = Parent : _FrameId = FrameId
