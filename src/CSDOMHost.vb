@@ -105,27 +105,26 @@ Public Class CSDOMHost
         Return Data
     End Function
 
-    ''' <summary>Called by a page listener that a proxy added; the event is kept in DOM.Ref under RefName.</summary>
-    Public Sub ListenerEvent(Key As Integer, Type As String, RefName As String)
-        Dim Proxy As CSHTMLElement = Nothing
-        If Handlers.TryGetValue(Key, Proxy) And Locals.IsAvailable(Base) Then Waiting.Enqueue(Sub() Proxy.Fire(Type, RefName)) : Base.BeginInvoke(New Action(AddressOf FireNext))
-    End Sub
+    ''' <summary>Called by a page listener that a proxy added; the event is kept in DOM.Ref under RefName.
+    ''' The page's call ends when the handler has run.</summary>
+    Public Function ListenerEvent(Key As Integer, Type As String, RefName As String) As Task
+        Dim Proxy As CSHTMLElement = Nothing, Fire As New Task(Sub() Proxy.Fire(Type, RefName))
+        If Handlers.TryGetValue(Key, Proxy) And Locals.IsAvailable(Base) Then Waiting.Enqueue(Fire) : Base.BeginInvoke(New Action(AddressOf FireNext)) : Return Fire
+        Return Task.CompletedTask
+    End Function
 
     ' Listener events in turn, not within a proxy's wait: the next after the handler before returned.
-    Private ReadOnly Waiting As New Concurrent.ConcurrentQueue(Of Action)
+    Private ReadOnly Waiting As New Concurrent.ConcurrentQueue(Of Task)
     Private WithEvents Turn As New Timer With {.Interval = 10}
     Private Firing As Boolean
 
     Private Sub FireNext() Handles Turn.Tick
-        Dim a As Action = Nothing
+        Dim a As Task = Nothing
         Turn.Enabled = CSWindow.Waits > 0 ' held: try again
         If Turn.Enabled Or Firing Then Return
         Firing = True
         While Waiting.TryDequeue(a)
-            Try
-                a()
-            Catch
-            End Try
+            a.RunSynchronously()
         End While
         Firing = False
     End Sub

@@ -34,7 +34,8 @@ Public Class AutoFillTests
 
     <Fact> Sub LoginIsSavedAndOffered()
         Run(Sub()
-                Dim View = Page(), Dlg = LogIn(View, "bob", "pw1", Sub() View.Navigate(Root & "welcome"))
+                ' A changed password sent with Enter: the page's form waits while the host reads it.
+                Dim View = Page(), Dlg = LogIn(View, "bob", "pw0", Sub() View.ExecuteAsync("pass.focus();setTimeout(function(){pass.value='pw1';pass.dispatchEvent(new KeyboardEvent('keydown',{keyCode:13}));pass.form.requestSubmit()},400)"))
                 Assert.Equal("Save login for 127.0.0.1", Dlg.LblTitle.Text)
                 Dlg.OKBtn.PerformClick()
                 Assert.Equal({"Added bob"}, Changes)

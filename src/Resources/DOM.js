@@ -1,6 +1,6 @@
 (function (L) {
     if (window.DOM) return;
-    var DOM = window.DOM = { Ref: {}, els: {}, n: 0, ls: {}, k: Math.random() }, mon, timer, fired, R = DOM.Ref;
+    var DOM = window.DOM = { Ref: {}, els: {}, n: 0, p: 0, ls: {}, k: Math.random() }, mon, timer, fired, R = DOM.Ref;
     try { R = top.DOM.Ref; } catch (x) { }
     function raise(name, data) { if (window.DOMHost) return DOMHost.pageEvent(name, data === undefined ? null : data); }
     DOM.ref = function (el) { if (!el) return ''; if (!el[DOM.k]) DOM.els[el[DOM.k] = ++DOM.n] = el; return el[DOM.k] + ',' + el.tagName; };
@@ -23,8 +23,11 @@
     DOM.Listen = function (id, type, key, on) {
         var el = DOM.el(id), k = key + type;
         if (!on) return el.removeEventListener(type, DOM.ls[k]);
-        el.addEventListener(type, DOM.ls[k] = function (e) { var r = 'e' + (++DOM.n); DOM.Ref[r] = e; DOMHost.listenerEvent(key, e.type, r); });
+        el.addEventListener(type, DOM.ls[k] = function (e) { var r = 'e' + (++DOM.n); DOM.Ref[r] = e; DOMHost.listenerEvent(key, e.type, r).then(done, done); DOM.p++; });
     };
+    // A form sent while the host handles listener events waits for them.
+    function done() { var f = DOM.f; if (!--DOM.p && f) DOM.f = 0, f[0].requestSubmit(f[1]); }
+    document.addEventListener('submit', function (e) { if (DOM.p) e.preventDefault(), e.stopImmediatePropagation(), DOM.f = [e.target, e.submitter]; }, true);
     if (window === top) {
         window.addEventListener('mousedown', function (e) { if (e.isTrusted) raise('HideMenu'); }, true);
         [['mousedown', L.Down], ['mouseup', L.Up], ['click', L.Click]].forEach(function (t) {

@@ -66,7 +66,6 @@ Namespace CefSharp
 
     Public Enum SslContentStatus
         NormalContent = 0
-        DisplayedInsecureContent = 1
     End Enum
 
     <Flags> Public Enum CertStatus
@@ -92,7 +91,7 @@ Namespace CefSharp
 
     Public Interface IBrowserHost
         Sub CloseDevTools()
-        Function GetNavigationEntriesAsync(Optional currentOnly As Boolean = False) As Task(Of List(Of NavigationEntry))
+        Function GetNavigationEntriesAsync() As Task(Of List(Of NavigationEntry))
         Function GetVisibleNavigationEntry() As NavigationEntry
         ReadOnly Property IsAudioMuted As Boolean
         Sub SetAudioMuted(mute As Boolean)
@@ -105,7 +104,7 @@ Namespace CefSharp
         ReadOnly Property Url As String
         ReadOnly Property Parent As IFrame
         Sub ExecuteJavaScriptAsync(code As String, Optional scriptUrl As String = "about:blank", Optional startLine As Integer = 1)
-        Function EvaluateScriptAsync(script As String, Optional scriptUrl As String = "about:blank", Optional startLine As Integer = 1, Optional timeout As TimeSpan? = Nothing) As Task(Of JavascriptResponse)
+        Function EvaluateScriptAsync(script As String) As Task(Of JavascriptResponse)
         Function DownloadUrlAsync(url As String) As Task(Of Byte())
     End Interface
 
@@ -336,10 +335,8 @@ End Namespace
 
 Namespace CefSharp.Structs
     Public Structure Size
-        Public Width, Height As Integer
     End Structure
     Public Structure Rect
-        Public X, Y, Width, Height As Integer
     End Structure
     Public Structure CursorInfo
     End Structure

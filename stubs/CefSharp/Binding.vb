@@ -1,6 +1,6 @@
 ' Stand-in for CefSharp's JavaScript binding (JavascriptObjectRepository, the page's CefSharp.BindObjectAsync)
 ' over a DevTools binding (Runtime.addBinding): bound methods run one at a time on a method-runner
-' thread, and their results resolve the page's promises.
+' thread, and their results (a Task's when it ends) resolve the page's promises.
 Imports System.Collections.Concurrent
 Imports System.Reflection
 Imports System.Threading
@@ -47,7 +47,7 @@ Namespace CefSharp
             Dim Context As Integer = P("executionContextId"), Repo = Browser.JavascriptObjectRepository.Objects
             If m("t") = "title" Then Browser.SetTitle(m("title")) : Return
             If m("t") = "menu" Then Browser.MenuHandler?.OnBeforeContextMenu(Browser, Browser, Browser.GetMainFrame, Nothing, Nothing) : Return
-            Calls.Add(Sub()
+            Calls.Add(Async Sub()
                           Dim Ok = True, Result As Object
                           Try
                               If m("t") = "bind" Then
@@ -61,6 +61,7 @@ Namespace CefSharp
                                       If Args(i) IsNot Nothing AndAlso Ps(i).ParameterType IsNot GetType(Object) AndAlso TypeOf Args(i) Is IConvertible Then Args(i) = Convert.ChangeType(Args(i), Ps(i).ParameterType)
                                   Next
                                   Result = Method.Invoke(o, Args)
+                                  If TypeOf Result Is Task Then Await CType(Result, Task) : Result = Nothing
                               End If
                           Catch ex As Exception
                               Ok = False : Result = If(ex.InnerException, ex).Message

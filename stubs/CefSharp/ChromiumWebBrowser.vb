@@ -62,7 +62,7 @@ Namespace CefSharp
             Next
         End Sub
 
-        Public Function EvaluateScriptAsync(script As String, Optional scriptUrl As String = "about:blank", Optional startLine As Integer = 1, Optional timeout As TimeSpan? = Nothing) As Task(Of JavascriptResponse) Implements IFrame.EvaluateScriptAsync
+        Public Function EvaluateScriptAsync(script As String) As Task(Of JavascriptResponse) Implements IFrame.EvaluateScriptAsync
             If ContextId = 0 Or Not Owner.ScriptOn Then Return Task.FromResult(New JavascriptResponse With {.Message = "No script context"})
             Return Owner.Send("Runtime.evaluate", New With {.expression = script, .contextId = ContextId, .returnByValue = True, .userGesture = True}).ContinueWith(
                 Function(t)
@@ -86,7 +86,7 @@ Namespace CefSharp
 
     Public Class JavascriptObjectRepository
         Friend ReadOnly Objects As New Concurrent.ConcurrentDictionary(Of String, Object)
-        Public Sub Register(name As String, objectToBind As Object, Optional isAsync As Boolean = False, Optional options As Object = Nothing)
+        Public Sub Register(name As String, objectToBind As Object, isAsync As Boolean)
             Objects(name) = objectToBind
         End Sub
         Public Function UnRegister(name As String) As Boolean
@@ -356,7 +356,7 @@ Namespace CefSharp.WinForms
             Return New DevTools.DevToolsClient(Me)
         End Function
 
-        Private Function GetNavigationEntriesAsync(Optional currentOnly As Boolean = False) As Task(Of List(Of NavigationEntry)) Implements IBrowserHost.GetNavigationEntriesAsync
+        Private Function GetNavigationEntriesAsync() As Task(Of List(Of NavigationEntry)) Implements IBrowserHost.GetNavigationEntriesAsync
             Return Send("Page.getNavigationHistory").ContinueWith(
                 Function(t)
                     Dim Entries As New List(Of NavigationEntry), i = 0
@@ -555,9 +555,7 @@ End Namespace
 Namespace CefSharp.DevTools.Page
 
     Public Enum CaptureScreenshotFormat
-        Jpeg
         Png
-        Webp
     End Enum
 
     Public Class Viewport
@@ -582,7 +580,7 @@ Namespace CefSharp.DevTools.Page
         End Sub
 
         Public Function CaptureScreenshotAsync(Optional format As CaptureScreenshotFormat? = Nothing, Optional quality As Integer? = Nothing, Optional clip As Viewport = Nothing) As Task(Of CaptureScreenshotResponse)
-            Dim P As New Dictionary(Of String, Object) From {{"format", If(format, CaptureScreenshotFormat.Png).ToString.ToLower}}
+            Dim P As New Dictionary(Of String, Object) From {{"format", "png"}}
             If quality.HasValue And format <> CaptureScreenshotFormat.Png Then P("quality") = quality.Value
             If clip IsNot Nothing Then P("clip") = New With {.x = clip.X, .y = clip.Y, .width = clip.Width, .height = clip.Height, .scale = clip.Scale}
             Return Task.Run(Function() New CaptureScreenshotResponse(Convert.FromBase64String(Browser.CapturePage(P)("data"))))
@@ -595,9 +593,8 @@ Namespace CefSharp.SchemeHandler
 
     Public Class FolderSchemeHandlerFactory
         Public ReadOnly Property RootFolder As String
-        Public ReadOnly Property SchemeName As String
-        Public Sub New(rootFolder As String, Optional schemeName As String = Nothing)
-            _RootFolder = rootFolder : _SchemeName = schemeName
+        Public Sub New(rootFolder As String, schemeName As String)
+            _RootFolder = rootFolder
         End Sub
     End Class
 

@@ -46,8 +46,6 @@ Namespace CefSharp.WinForms
                         If r("securityState") <> "secure" Then Status = If(Cert?.NotAfter < Now, CertStatus.DateInvalid, CertStatus.AuthorityInvalid)
                     End If
                     PageSsl = New SslStatus(u.StartsWith("https:") And (r("securityState") = "secure" Or Cert IsNot Nothing), Status, SslContentStatus.NormalContent, Cert)
-                ElseIf PageSsl.IsSecureConnection And u.StartsWith("http:") Then
-                    PageSsl = New SslStatus(True, PageSsl.CertStatus, SslContentStatus.DisplayedInsecureContent, PageSsl.X509Certificate)
                 End If
             ElseIf Method = "Page.frameStartedLoading" AndAlso P("frameId") = TargetId Then
                 PageSsl = New NavigationEntry().SslStatus

@@ -105,8 +105,9 @@ Namespace CefSharp.WinForms
 
         Private Sub RightClick(e As MouseEventArgs)
             If SessionId Is Nothing Then Return
-            Send("Input.dispatchMouseEvent", New With {.type = "mousePressed", .x = e.X, .y = e.Y, .button = "right", .clickCount = 1})
-            Send("Input.dispatchMouseEvent", New With {.type = "mouseReleased", .x = e.X, .y = e.Y, .button = "right", .clickCount = 1})
+            For Each t In {"mousePressed", "mouseReleased"}
+                Send("Input.dispatchMouseEvent", New With {.type = t, .x = e.X, .y = e.Y, .button = "right", .clickCount = 1})
+            Next
         End Sub
 
         ' The menu comes through the page (Binding.vb), not WinForms' WM_CONTEXTMENU.
