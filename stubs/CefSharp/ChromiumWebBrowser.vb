@@ -581,7 +581,6 @@ Namespace CefSharp.DevTools.Page
 
         Public Function CaptureScreenshotAsync(Optional format As CaptureScreenshotFormat? = Nothing, Optional quality As Integer? = Nothing, Optional clip As Viewport = Nothing) As Task(Of CaptureScreenshotResponse)
             Dim P As New Dictionary(Of String, Object) From {{"format", "png"}}
-            If quality.HasValue And format <> CaptureScreenshotFormat.Png Then P("quality") = quality.Value
             If clip IsNot Nothing Then P("clip") = New With {.x = clip.X, .y = clip.Y, .width = clip.Width, .height = clip.Height, .scale = clip.Scale}
             Return Task.Run(Function() New CaptureScreenshotResponse(Convert.FromBase64String(Browser.CapturePage(P)("data"))))
         End Function
