@@ -9,7 +9,7 @@ Namespace CefSharp
 
     Public NotInheritable Class Cef
         ''' <summary>Its tasks run one at a time, in order, as on CEF's UI thread.</summary>
-        Public Shared ReadOnly Property UIThreadTaskFactory As New TaskFactory(New ConcurrentExclusiveSchedulerPair().ExclusiveScheduler)
+        Public Shared ReadOnly Property UIThreadTaskFactory As New TaskFactory(CancellationToken.None, TaskCreationOptions.HideScheduler, 0, New ConcurrentExclusiveSchedulerPair().ExclusiveScheduler)
 
     End Class
 
@@ -167,7 +167,7 @@ Namespace CefSharp.WinForms
         Private ReadOnly Frames As New Concurrent.ConcurrentDictionary(Of String, Frame)
         Private ReadOnly HtmlFor As New Concurrent.ConcurrentDictionary(Of String, String)
         Private ReadOnly OnLoadScripts As New List(Of KeyValuePair(Of String, Boolean))
-        Private Title As String, PaintPending As Integer
+        Private Title As String, PaintPending As Integer, CaptureLock As New Object
 
         Public Sub New()
             Me.New("")
@@ -260,11 +260,13 @@ Namespace CefSharp.WinForms
                 End Sub)
         End Sub
 
-        ' A capture puts back its first metrics: a zoom set meanwhile is set again.
+        ' One capture at a time; each puts back its first metrics: a zoom set meanwhile is set again.
         Friend Function CapturePage(P As Object) As Dictionary(Of String, Object)
-            Dim n = Zooms
-            CapturePage = Call_("Page.captureScreenshot", P)
-            If n <> Zooms Then SetZoom()
+            SyncLock CaptureLock
+                Dim n = Zooms
+                CapturePage = Call_("Page.captureScreenshot", P)
+                If n <> Zooms Then SetZoom()
+            End SyncLock
         End Function
 
         Public Sub LoadUrl(url As String)
