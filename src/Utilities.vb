@@ -11,7 +11,6 @@ Public Module Utilities
         Pump(Task, ms)
     End Sub
 
-
     Private Function Pump(Task As Task, ms As Integer) As Boolean
         If Task Is Nothing Then Return False
         Dim sw = Stopwatch.StartNew, h = CType(Task, IAsyncResult).AsyncWaitHandle
