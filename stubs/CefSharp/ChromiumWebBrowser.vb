@@ -260,12 +260,10 @@ Namespace CefSharp.WinForms
                 End Sub)
         End Sub
 
-        ' One capture at a time; each puts back its first metrics: a zoom set meanwhile is set again.
+        ' One capture at a time, no zoom set during one: it puts back the metrics it began with. One left unanswered ends after 3 s.
         Friend Function CapturePage(P As Object) As Dictionary(Of String, Object)
             SyncLock CaptureLock
-                Dim n = Zooms
-                CapturePage = Call_("Page.captureScreenshot", P)
-                If n <> Zooms Then SetZoom()
+                Return Cdp.Instance.Call_("Page.captureScreenshot", P, SessionId, 3000)
             End SyncLock
         End Function
 

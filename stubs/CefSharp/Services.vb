@@ -43,7 +43,7 @@ End Namespace
 Namespace CefSharp.WinForms
 
     Partial Public Class ChromiumWebBrowser
-        Private Zoom As Double = 1, Zooms As Integer, MuteScript As String, DevToolsView As ChromiumWebBrowser
+        Private Zoom As Double = 1, MuteScript As String, DevToolsView As ChromiumWebBrowser
 
         Private Sub StartServices(s As Object, e As EventArgs) Handles Me.IsBrowserInitializedChanged
             Call_("Runtime.addBinding", New With {.name = "cefStatus"})
@@ -78,8 +78,9 @@ Namespace CefSharp.WinForms
         End Sub
 
         Private Sub SetZoom()
-            Zooms += 1
-            If SessionId > "" Then Send("Emulation.setDeviceMetricsOverride", New With {.width = Math.Max(CInt(Width / Zoom), 1), .height = Math.Max(CInt(Height / Zoom), 1), .deviceScaleFactor = Zoom, .mobile = False})
+            SyncLock CaptureLock
+                If SessionId > "" Then Send("Emulation.setDeviceMetricsOverride", New With {.width = Math.Max(CInt(Width / Zoom), 1), .height = Math.Max(CInt(Height / Zoom), 1), .deviceScaleFactor = Zoom, .mobile = False})
+            End SyncLock
             RequestPaint()
         End Sub
 
