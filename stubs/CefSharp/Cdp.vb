@@ -2,7 +2,6 @@
 ' over the Chrome DevTools Protocol (a WebSocket). A reader thread completes command replies; events
 ' run in order on one event thread, like CEF's own threads, never on the UI thread.
 Imports System.Collections.Concurrent
-Imports System.IO
 Imports System.Net.WebSockets
 Imports System.Text
 Imports System.Threading

@@ -1,7 +1,6 @@
 ' Stand-in for CefSharp.WinForms.ChromiumWebBrowser and the CEF objects behind it (browser, host,
 ' frames). Each control owns one page target of the shared headless chromium (Cdp.vb) and one flat
 ' DevTools session; it sizes the page to itself and shows the page as a picture.
-Imports System.IO
 Imports System.Text
 Imports System.Threading
 
@@ -167,7 +166,7 @@ Namespace CefSharp.WinForms
         Private ReadOnly Frames As New Concurrent.ConcurrentDictionary(Of String, Frame)
         Private ReadOnly HtmlFor As New Concurrent.ConcurrentDictionary(Of String, String)
         Private ReadOnly OnLoadScripts As New List(Of KeyValuePair(Of String, Boolean))
-        Private Title As String, PaintPending As Integer, CaptureLock As New Object
+        Friend Title As String, PaintPending As Integer, CaptureLock As New Object
 
         Public Sub New()
             Me.New("")
@@ -545,8 +544,10 @@ Namespace CefSharp.DevTools
 
     Public Class DevToolsClient
         Public ReadOnly Property Page As Page.PageClient
+        Public ReadOnly Property SystemInfo As New SystemInfo.SystemInfoClient
         Friend Sub New(Browser As WinForms.ChromiumWebBrowser)
             _Page = New Page.PageClient(Browser)
+            SystemInfo.CaptureLock = Browser.CaptureLock
         End Sub
     End Class
 

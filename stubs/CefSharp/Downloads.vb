@@ -1,6 +1,5 @@
 ' Stand-in for CEF's downloads (Browser.setDownloadBehavior allowAndName, download events,
 ' Browser.cancelDownload) for the DownloadHandler; the file is moved from its guid name when done.
-Imports System.IO
 
 Namespace CefSharp.WinForms
 

@@ -1,6 +1,5 @@
 ' Stand-in for CEF's request context (folder schemes, served by Fetch as http://name.domain.cefscheme),
 ' HTTP auth, popups, window.close and the right click, handed to the browser's handlers.
-Imports System.IO
 Imports System.Text.RegularExpressions
 
 Namespace CefSharp.WinForms

@@ -1,6 +1,5 @@
 ' Stand-in for CEF's browser services (downloads to memory, cookies, PDF and print, zoom, muting, edit
 ' commands, link status text, docked DevTools, process info), done over the DevTools protocol.
-Imports System.IO
 
 Namespace CefSharp
 
@@ -155,14 +154,6 @@ Namespace CefSharp.WinForms
 
 End Namespace
 
-Namespace CefSharp.DevTools
-
-    Partial Public Class DevToolsClient
-        Public ReadOnly Property SystemInfo As New SystemInfo.SystemInfoClient
-    End Class
-
-End Namespace
-
 Namespace CefSharp.DevTools.SystemInfo
 
     Public Class ProcessInfo
@@ -176,7 +167,10 @@ Namespace CefSharp.DevTools.SystemInfo
     End Class
 
     Public Class SystemInfoClient
+        Friend CaptureLock As Object
         Public Function GetProcessInfoAsync() As Task(Of GetProcessInfoResponse)
+            ' Chromium falls if the renderer ends during a capture: let it finish.
+            SyncLock CaptureLock : End SyncLock
             Return Cdp.Instance.Send("SystemInfo.getProcessInfo").ContinueWith(Function(t) New GetProcessInfoResponse With {
                 .ProcessInfo = CType(t.Result("processInfo"), Object()).Select(Function(p) New ProcessInfo With {.Type = p("type"), .Id = p("id"), .CpuTime = p("cpuTime")}).ToList})
         End Function
