@@ -75,7 +75,7 @@ Public Class ViewTests
 
     <Fact> Sub DownloadsAreSavedOrCancelled()
         Run(Sub()
-                Dim V = NewView(), Bar As New DownloadBar With {.DownloadFolder = IO.Path.GetTempFileName & "d"}, L As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+                Dim V = NewView(), Bar As New DownloadBar With {.DownloadFolder = IO.Path.GetTempFileName & "d"}, L As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0), S
                 Dim Label = Function() Bar.Items("LblFile").Text
                 V.Parent.Controls.Add(Bar) : V.DownloadBar = Bar
                 Load(V, Serve("/dl", "<a href=/dl download=data.txt>"))
@@ -83,8 +83,8 @@ Public Class ViewTests
                 Assert.True(WaitFor(Function() Label() = "data.txt saved"))
                 Assert.Equal(Pages("/dl"), IO.File.ReadAllText(Bar.DownloadFolder & "/data.txt"))
                 Assert.False(Bar.InvokeRequired)
-                L.Start()
-                Task.Run(Sub() L.AcceptSocket.Send(Text.Encoding.ASCII.GetBytes($"HTTP/1.1 200 OK{vbLf}Content-Type: a/b{vbLf}Content-Disposition: attachment; filename=slow{vbLf}{vbLf}".PadRight(999))))
+                L.Start() : S = L.AcceptSocketAsync
+                Task.Run(Sub() S.Result.Send(Text.Encoding.ASCII.GetBytes($"HTTP/1.1 200 OK{vbLf}Content-Type: a/b{vbLf}Content-Disposition: attachment; filename=slow{vbLf}{vbLf}".PadRight(999))))
                 V.Navigate($"http://{L.LocalEndpoint}/")
                 Assert.True(WaitFor(Function() Label() Like "slow *%"))
                 Bar.Items("BtnCancel").PerformClick()

@@ -259,7 +259,7 @@ Namespace CefSharp.WinForms
                 End Sub)
         End Sub
 
-        ' One capture at a time, no zoom set during one: it puts back the metrics it began with. One left unanswered ends after 3 s.
+        ' One capture at a time, no zoom set during one (it puts back its metrics); given up after 3 s.
         Friend Function CapturePage(P As Object) As Dictionary(Of String, Object)
             SyncLock CaptureLock
                 Return Cdp.Instance.Call_("Page.captureScreenshot", P, SessionId, 3000)
