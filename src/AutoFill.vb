@@ -95,10 +95,10 @@ Friend Class AutoFill
         If GetValidElement(Elem) Then
             GetCurrentInput()
             GetMatchingItems()
+            GetRevertInput()
             ' The full list is shown only for an empty field. For a field that already has text,
             ' the menu waits for typing.
             If Elm.value = "" Then
-                GetRevertInput()
                 FilterAutoList("")
             End If
         End If
@@ -304,7 +304,7 @@ Friend Class AutoFill
         For Each Auto As AutoFillItem In Matching
             If Box.Name = "TxtPass" And GetPassword(Auto).Contains(Text) Then
                 AddMenu(Auto)
-            ElseIf Auto.UserValue.Contains(Text) Then
+            ElseIf Box.Name <> "TxtPass" And Auto.UserValue.Contains(Text) Then
                 AddMenu(Auto)
             End If
         Next

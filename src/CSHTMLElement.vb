@@ -21,10 +21,6 @@ Public Class CSHTMLElement
         Return e IsNot Nothing AndAlso e.ElementId = ElementId AndAlso e.Window.FrameId = Window.FrameId
     End Function
 
-    Public Overrides Function GetHashCode() As Integer
-        Return ElementId.GetHashCode
-    End Function
-
     Public Sub click()
         Evaluate("$0.click()")
     End Sub

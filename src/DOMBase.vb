@@ -356,9 +356,8 @@ Public Class DOMBase : Inherits Control
 
         ' Any failure, including a failed capture, gives Nothing instead of an exception.
         Try
-            Using m As New MemoryStream(s.Data)
-                Return Image.FromStream(m)
-            End Using
+            Dim m As New MemoryStream(s.Data)
+            Return Image.FromStream(m)
         Catch
             Return Nothing
         End Try
@@ -370,9 +369,8 @@ Public Class DOMBase : Inherits Control
         Dim s = ScreenshotData(Left, Top, Width, Height)
 
         Try
-            Using m As New MemoryStream(s.Data)
-                Return Image.FromStream(m)
-            End Using
+            Dim m As New MemoryStream(s.Data)
+            Return Image.FromStream(m)
         Catch
             Return Nothing
         End Try
@@ -831,11 +829,11 @@ Public Class DOMBase : Inherits Control
         If e.HttpStatusCode < 200 Then
             e.Frame.ExecuteJavaScriptAsync(
                 $"document.head.innerHTML=""<title>{m}</title><style>*{{font-family:sans-serif}}</style>"";" &
-                $"document.body.outerHTML=""<body><div style='padding:10pt 20pt'><h2>Cannot contact this site</h2><h4>{u}</h4></h3>HTTP Status: {m}</h3></div></body>""", "about:blank", 1)
+                $"document.body.outerHTML=""<body><div style='padding:10pt 20pt'><h2>Cannot contact this site</h2><h4>{u}</h4><h3>HTTP Status: {m}</h3></div></body>""", "about:blank", 1)
         Else
             e.Frame.ExecuteJavaScriptAsync(
                 $"document.head.innerHTML=""<title>{m}</title><style>*{{font-family:sans-serif}}</style>"";" &
-                $"document.body.outerHTML=""<body><div style='padding:10pt 20pt'><h2>This page has a problem</h2><h4>{u}</h4></h3>HTTP Status: {m}</h3><h1><button onclick='location.reload()'>RELOAD</button></h1></div></body>""", "about:blank", 1)
+                $"document.body.outerHTML=""<body><div style='padding:10pt 20pt'><h2>This page has a problem</h2><h4>{u}</h4><h3>HTTP Status: {m}</h3><h1><button onclick='location.reload()'>RELOAD</button></h1></div></body>""", "about:blank", 1)
         End If
 
     End Sub

@@ -161,12 +161,10 @@ Partial Public Class DOMView
             Else
                 PageStatus = BrowserHost.GetVisibleNavigationEntry.SslStatus
             End If
-            ' The checks are made in order: a secure connection counts as Secure before any mixed
-            ' content is considered. Any content status above NormalContent counts as Mixed.
-            If PageStatus.IsSecureConnection Then
-                ContentStatus = PageContentStatus.Secure
-            ElseIf PageStatus.ContentStatus > SslContentStatus.NormalContent Then
+            If PageStatus.ContentStatus > SslContentStatus.NormalContent Then
                 ContentStatus = PageContentStatus.Mixed
+            ElseIf PageStatus.IsSecureConnection Then
+                ContentStatus = PageContentStatus.Secure
             Else
                 ContentStatus = PageContentStatus.Insecure
             End If
@@ -176,7 +174,7 @@ Partial Public Class DOMView
 
     Private Sub Browser_FrameLoadStart(Sender As Object, e As FrameLoadStartEventArgs) Handles Browser.FrameLoadStart
         If IsAvailable(Me) Then
-            ContentStatus = PageContentStatus.Unknown
+            If e.Frame.IsMain Then ContentStatus = PageContentStatus.Unknown
             If IsHttpFrame(e.Frame) Then
                 GetListenerArgs()
                 ' FrameLoadStart arrives on a CEF thread, so showing the control is marshalled to
@@ -856,7 +854,7 @@ Partial Public Class DOMView
 
     Private Sub StopLoading()
         Invoke(Sub()
-                   ProgressTimer.Tag = 1
+                   ProgressTimer.Tag = Width
                    Loading = False
                End Sub)
     End Sub

@@ -28,10 +28,6 @@ Public Module Locals
             Return TypeOf obj Is AutoUrlItem AndAlso CType(obj, AutoUrlItem).Url = Url
         End Function
 
-        Public Overrides Function GetHashCode() As Integer
-            Return If(Url, "").GetHashCode
-        End Function
-
         Public Function CompareTo(obj As Object) As Integer Implements IComparable.CompareTo
             Return String.CompareOrdinal(Url, CType(obj, AutoUrlItem)?.Url)
         End Function

@@ -45,6 +45,8 @@ Public Class AutoFillTests
                 Dim Menu = InstanceAuto.AutoMenu
                 Menu.GetType.GetMethod("OnItemClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Menu, {New ToolStripItemClickedEventArgs(Menu.Items(0))})
                 Assert.True(WaitFor(Function() View.Evaluate("user.value+'/'+pass.value") = "bob/pw1"))
+                View.ExecuteAsync("user.blur();user.value='x';user.focus();setTimeout(""user.dispatchEvent(new KeyboardEvent('keydown',{keyCode:27}))"",400)")
+                Assert.False(WaitFor(Function() View.Evaluate("user.value") <> "x", 1500))
             End Sub)
     End Sub
 

@@ -107,6 +107,8 @@ Public Class ViewTests
                 Assert.True(WaitFor(Function() Changed.Contains(PageContentStatus.Secure)))
                 V.ShowStatusMenu()
                 Assert.Equal("This page content is secure", Menu())
+                V.ExecuteAsync($"document.body.innerHTML='<iframe src={Root}>'")
+                Assert.True(WaitFor(Function() V.ContentStatus = PageContentStatus.Mixed))
                 Changed.Clear() : V.Navigate("https://127.0.0.1:1/")
                 Assert.True(WaitFor(Function() Changed.Contains(PageContentStatus.Insecure)))
             End Sub)
