@@ -338,9 +338,9 @@ Friend Class AutoFill
         AutoMenu.ResumeLayout()
 
         If AutoMenu.Items.Count Then
-            Dim Auto As Rectangle = Elm.getBoundingClientRect
-            SizeAutoMenu(Auto.Width)
-            AutoMenu.Show(Web, Auto.Left, Auto.Bottom + 2)
+            Dim Rect As Rectangle = Elm.getBoundingClientRect
+            SizeAutoMenu(Rect.Width)
+            AutoMenu.Show(Web, Rect.Left, Rect.Bottom + 2)
         Else
             AutoMenu.Hide()
         End If

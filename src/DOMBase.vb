@@ -173,8 +173,8 @@ Public Class DOMBase : Inherits Control
         Get
             ' A Static local in an instance member exists once per instance. The client is taken
             ' from the first Browser seen and is not renewed if Browser changes later.
-            Static handler As CefSharp.DevTools.DevToolsClient = Browser.GetDevToolsClient
-            Return handler
+            Static client As CefSharp.DevTools.DevToolsClient = Browser.GetDevToolsClient
+            Return client
         End Get
     End Property
 

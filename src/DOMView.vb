@@ -205,7 +205,7 @@ Partial Public Class DOMView
         RegisterScheme("pdfjs", "viewer", PDFCachePath & "..")
     End Sub
 
-    Private Sub Browser_Resize(Sender As Object, e As EventArgs) Handles MyClass.Resize
+    Private Sub DOMView_Resize(Sender As Object, e As EventArgs) Handles MyClass.Resize
         ' The find bar stays 24 px from the right edge. A width of 1000 with a bar 300 wide gives
         ' Left = 676.
         SearchBar.Left = ClientSize.Width - SearchBar.Width - 24
@@ -384,7 +384,7 @@ Partial Public Class DOMView
         End Get
     End Property
 
-    Private Sub DOMView__DOMEvent(EventName As String) Handles MyClass.DOMEvent
+    Private Sub DOMView_DOMEvent(EventName As String) Handles MyClass.DOMEvent
         Select Case EventName
             Case "mousedown", "mouseup", "click", "mousedown_after", "mouseup_after", "click_after"
                 RaiseMouseEvent(EventName)
