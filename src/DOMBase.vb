@@ -45,7 +45,6 @@ Public Class DOMBase : Inherits Control
     Friend DOMHost As CSDOMHost
     Friend _window As CSWindow
     Private DeferDevTools As Boolean
-    Private Codes As HttpStatusCode
     Private DevToolsFrm As DevToolsFrm
     Dim FetchRes As String
     ''' <summary>
@@ -815,9 +814,8 @@ Public Class DOMBase : Inherits Control
 
     Private Sub ShowErrorPage(e As FrameLoadEndEventArgs)
 
-        ' Codes serves only to supply the HttpStatusCode type. A code with no enum name, such as
-        ' 0, gives just "0 - ".
-        Dim m As String = $"{e.HttpStatusCode} - {[Enum].GetName(Codes.GetType, e.HttpStatusCode)}"
+        ' A code with no enum name, such as 0, gives just "0 - ".
+        Dim m As String = $"{e.HttpStatusCode} - {[Enum].GetName(GetType(HttpStatusCode), e.HttpStatusCode)}"
         ' The URL is HTML-encoded so it shows as text, then JSON-escaped so quotes and backslashes
         ' cannot end the script's string literal.
         Dim q As String = JsString(WebUtility.HtmlEncode(e.Url))

@@ -64,7 +64,7 @@ Partial Public Class DOMView
 
     Public Property DownloadBar As DownloadBar
 
-    Private TrimChars As Char() = CType(" ?'""", Char())
+    Private TrimChars As Char() = " ?'"""
     Private FindInfo As FindStruct
     Private PageStatus As SslStatus
     Private PDFCallback As IDownloadItemCallback
@@ -388,22 +388,16 @@ Partial Public Class DOMView
         Select Case EventName
             Case "mousedown", "mouseup", "click", "mousedown_after", "mouseup_after", "click_after"
                 RaiseMouseEvent(EventName)
-                Exit Select
             Case "input", "change"
                 RaiseChangeEvent(EventName)
-                Exit Select
             Case "HideMenu"
                 If ContextMenuStrip IsNot Nothing Then ContextMenuStrip.Hide()
                 StatusMenu.Hide()
-                Exit Select
             Case "Activated"
                 RaiseEvent DOMActivated(Me)
-                Exit Select
             Case "Deactivated"
                 RaiseEvent DOMDeactivated(Me)
-                Exit Select
             Case "ViewerLoaded"
-                Exit Select
         End Select
     End Sub
 
