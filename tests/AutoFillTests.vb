@@ -1,4 +1,4 @@
-''' <summary>Job 25: logins saved on leaving a page and offered on return; what is not saved or offered.</summary>
+''' <summary>Logins saved on leaving a page and offered on return; what is not saved or offered.</summary>
 Public Class AutoFillTests
 
     Private ReadOnly Changes As New List(Of String)

@@ -1,4 +1,4 @@
-''' <summary>Jobs 7, 12, 13 and 14: fetch, the page object model, page events, objects and messages.</summary>
+''' <summary>Fetch, the page object model, page events, objects and messages.</summary>
 Public Class DOMTests
 
     Public Class Calculator

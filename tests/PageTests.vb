@@ -1,4 +1,4 @@
-''' <summary>Jobs 1, 2, 6, 33 and 34: loading, HTML text, script, the licence notice, settings.</summary>
+''' <summary>Loading, HTML text, script, the licence notice, settings.</summary>
 Public Class PageTests
 
     <Fact> Sub LoadPageRaisesEventsAndEndsLoading()

@@ -1,4 +1,4 @@
-''' <summary>Job 22: PDF viewing, and the download path when it is off.</summary>
+''' <summary>PDF viewing, and the download path when it is off.</summary>
 Public Class PdfTests
 
     Const Pdf = "%PDF-1.1" & vbLf & "1 0 obj<</Type/Catalog/Pages 2 0 R>>endobj 2 0 obj<</Type/Pages/Kids[3 0 R]/Count 1>>endobj " &

@@ -1,4 +1,4 @@
-''' <summary>Jobs 3, 4, 15, 19, 20, 30: requests, error pages, schemes, sign-in, popups, context menu.</summary>
+''' <summary>Requests, error pages, schemes, sign-in, popups, context menu.</summary>
 Public Class RequestTests
 
     Private Shared Function Has(V As DOMView, Text As String) As Boolean

@@ -1,4 +1,4 @@
-''' <summary>Jobs 5, 8-11, 27-29, 31, 32: the browser services.</summary>
+''' <summary>The browser services.</summary>
 Public Class ServiceTests
 
     <Fact> Sub History()

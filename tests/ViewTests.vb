@@ -1,6 +1,6 @@
 Imports System.Reflection
 
-''' <summary>Jobs 16-18, 21, 23, 24 and 26: the view's own UI.</summary>
+''' <summary>The view's own UI.</summary>
 Public Class ViewTests
 
     ''' <summary>A hidden method (called with a) or property.</summary>
